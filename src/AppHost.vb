@@ -46,8 +46,7 @@ Public Module AppHost
     ' ============================================================
     <STAThread()>
     Sub Main(args As String())
-        ' This must be set before any window is created.
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
+        ' Per-monitor DPI awareness (PerMonitorV2) is set in App.config, before any window is created.
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
 
@@ -85,8 +84,8 @@ Public Module AppHost
     Private Function ReplaceRunningCopy(instanceLock As Threading.Mutex) As Boolean
         Dim others As List(Of Process)
         Try
-            others = Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(Environment.ProcessPath)).
-                Where(Function(p) p.Id <> Environment.ProcessId).ToList()
+            others = Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(Reflection.Assembly.GetEntryAssembly().Location)).
+                Where(Function(p) p.Id <> Process.GetCurrentProcess().Id).ToList()
         Catch
             others = New List(Of Process)
         End Try
@@ -113,7 +112,7 @@ Public Module AppHost
 
     Private Function SameProgramFile(p As Process) As Boolean
         Try
-            Return String.Equals(p.MainModule.FileName, Environment.ProcessPath, StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(p.MainModule.FileName, Reflection.Assembly.GetEntryAssembly().Location, StringComparison.OrdinalIgnoreCase)
         Catch
             ' A process whose path cannot be read counts as the same file, so it is never asked to
             ' exit.

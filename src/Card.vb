@@ -64,7 +64,7 @@ Public Class Card
         ' rounded path.
         e.Graphics.Clear(Draw.ParentBack(Me))
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
-        Using path = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), LogicalToDeviceUnits(8))
+        Using path = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), Dpi.Px(Me, 8))
             Using b As New SolidBrush(BackColor)
                 Using pen As New Pen(p.Border)
                     e.Graphics.FillPath(b, path)
@@ -80,7 +80,7 @@ Public Class Card
         ' SetTitle's padding.
         If _title <> "" Then
             TextRenderer.DrawText(e.Graphics, _title, TitleFont,
-                                  New Rectangle(Padding.Left, 0, Width - Padding.Horizontal, LogicalToDeviceUnits(HeaderHeight)),
+                                  New Rectangle(Padding.Left, 0, Width - Padding.Horizontal, Dpi.Px(Me, HeaderHeight)),
                                   ThemeManager.Current.Ink,
                                   TextFormatFlags.Left Or TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis)
         End If

@@ -31,8 +31,8 @@ Public Class CollapsibleCard
             ' A Fill-docked card is sized by its parent, so only the children are hidden.
             ' Example at 100%: collapsed 40 px, expanded at least 60 px.
             If Dock <> DockStyle.Fill Then
-                Height = If(value, Math.Max(_expandedHeight, LogicalToDeviceUnits(HeaderHeight) + 20),
-                            LogicalToDeviceUnits(HeaderHeight))
+                Height = If(value, Math.Max(_expandedHeight, Dpi.Px(Me, HeaderHeight) + 20),
+                            Dpi.Px(Me, HeaderHeight))
             End If
             Invalidate()
             RaiseEvent ExpandedChanged(Me, EventArgs.Empty)
@@ -41,12 +41,12 @@ Public Class CollapsibleCard
 
     Protected Overrides Sub OnMouseClick(e As MouseEventArgs)
         ' Only clicks in the header band toggle. Clicks in the body pass through unchanged.
-        If e.Y < LogicalToDeviceUnits(HeaderHeight) Then Expanded = Not Expanded
+        If e.Y < Dpi.Px(Me, HeaderHeight) Then Expanded = Not Expanded
         MyBase.OnMouseClick(e)
     End Sub
 
     Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
-        Cursor = If(e.Y < LogicalToDeviceUnits(HeaderHeight), Cursors.Hand, Cursors.Default)
+        Cursor = If(e.Y < Dpi.Px(Me, HeaderHeight), Cursors.Hand, Cursors.Default)
         MyBase.OnMouseMove(e)
     End Sub
 
@@ -55,7 +55,7 @@ Public Class CollapsibleCard
         If Fonts.Icon IsNot Nothing Then
             Dim caret As String = If(_expanded, ChrW(&HE70D), ChrW(&HE76C))
             TextRenderer.DrawText(e.Graphics, caret, Fonts.Icon,
-                                  New Rectangle(Width - LogicalToDeviceUnits(36), 0, LogicalToDeviceUnits(24), LogicalToDeviceUnits(HeaderHeight)),
+                                  New Rectangle(Width - Dpi.Px(Me, 36), 0, Dpi.Px(Me, 24), Dpi.Px(Me, HeaderHeight)),
                                   ThemeManager.Current.Muted,
                                   TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
         End If

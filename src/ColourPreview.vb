@@ -46,11 +46,11 @@ Public Class ColourPreview
         g.Clear(Draw.ParentBack(Me))
         g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         ' The half-pixel inset keeps the 1-pixel border inside the control.
-        Using path = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), LogicalToDeviceUnits(8))
+        Using path = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), Dpi.Px(Me, 8))
             Using b As New SolidBrush(_back)
                 g.FillPath(b, path)
             End Using
-            Dim pad = LogicalToDeviceUnits(14)
+            Dim pad = Dpi.Px(Me, 14)
             Using f As New Font("Segoe UI", 11)
                 TextRenderer.DrawText(g, Loc.T("preview.sample"), f,
                                       New Rectangle(pad, pad - 4, Width - pad * 2, Height - pad * 2 + 4), _fore,

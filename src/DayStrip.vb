@@ -44,7 +44,7 @@ Public Class DayStrip
         Dim s = AppHost.Settings
         Dim tint = s.ColoursFor(ScreenIndex)
         ' The bottom 18 logical pixels plus 2 are kept for the hour labels.
-        Dim axis = New Rectangle(0, 0, Width - 1, Height - LogicalToDeviceUnits(18) - 2)
+        Dim axis = New Rectangle(0, 0, Width - 1, Height - Dpi.Px(Me, 18) - 2)
         ' When the control is too small, only the background is drawn.
         If axis.Width < 10 OrElse axis.Height < 4 Then Return
 

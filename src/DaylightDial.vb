@@ -70,7 +70,7 @@ Public Class DaylightDial
     Private ReadOnly Property R As Single
         Get
             ' A 340 by 340 control gives 170 - 4 = 166 at 96 DPI.
-            Return Math.Min(Width, Height) / 2.0F - LogicalToDeviceUnits(4)
+            Return Math.Min(Width, Height) / 2.0F - Dpi.Px(Me, 4)
         End Get
     End Property
 
@@ -132,7 +132,7 @@ Public Class DaylightDial
     ' share this value, so the hoverable circle matches what is drawn.
     Private ReadOnly Property HandleRadius As Single
         Get
-            Return LogicalToDeviceUnits(13)
+            Return Dpi.Px(Me, 13)
         End Get
     End Property
 
@@ -330,12 +330,12 @@ Public Class DaylightDial
 
         ' Current minute: a hand from the centre with a dot at each end.
         Dim showNow As Double = DaylightSchedule.MinuteOfDay(DateTime.Now)
-        Using handPen As New Pen(p.Ink, CSng(LogicalToDeviceUnits(2))) With {
+        Using handPen As New Pen(p.Ink, CSng(Dpi.Px(Me, 2))) With {
             .EndCap = LineCap.Round, .StartCap = LineCap.Round}
             g.DrawLine(handPen, c, PointAt(showNow, R * 0.5F))
         End Using
         Dim hinge As PointF = PointAt(showNow, R * 0.5F)
-        Dim glowR As Integer = LogicalToDeviceUnits(4)
+        Dim glowR As Integer = Dpi.Px(Me, 4)
         Using dot As New SolidBrush(p.Ink)
             g.FillEllipse(dot, hinge.X - glowR, hinge.Y - glowR, glowR * 2, glowR * 2)
             g.FillEllipse(dot, c.X - glowR, c.Y - glowR, glowR * 2, glowR * 2)
@@ -371,22 +371,22 @@ Public Class DaylightDial
             Dim bigH As Integer = TextRenderer.MeasureText(timeText, bigPhase).Height
             ' The headline's 18-unit box ends where the time's box begins, and its text is
             ' bottom-aligned against it.
-            TextRenderer.DrawText(g, headline, smallPhase, New Rectangle(box.X, CInt(c.Y - bigH / 2 - LogicalToDeviceUnits(18)), box.Width, LogicalToDeviceUnits(18)),
+            TextRenderer.DrawText(g, headline, smallPhase, New Rectangle(box.X, CInt(c.Y - bigH / 2 - Dpi.Px(Me, 18)), box.Width, Dpi.Px(Me, 18)),
                                   p.Muted, TextFormatFlags.HorizontalCenter Or TextFormatFlags.Bottom Or TextFormatFlags.EndEllipsis)
             TextRenderer.DrawText(g, timeText, bigPhase, New Rectangle(box.X, CInt(c.Y - bigH / 2), box.Width, bigH), p.Ink, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
-            Dim gap As Integer = LogicalToDeviceUnits(12)
+            Dim gap As Integer = Dpi.Px(Me, 12)
             Dim pct = $"{current.Percent} %"
             Dim pctW As Integer = TextRenderer.MeasureText(pct, smallPhase).Width
             ' Swatch, 6-unit gap and percent are centred as one line: at 96 DPI with a 30-pixel
             ' percent, 12 + 6 + 30 = 48, so it starts 24 pixels left of centre.
-            Dim lineW = gap + LogicalToDeviceUnits(6) + pctW
+            Dim lineW = gap + Dpi.Px(Me, 6) + pctW
             Dim lineX As Integer = CInt(c.X - lineW / 2)
-            Dim lineY As Integer = CInt(c.Y + bigH / 2 + LogicalToDeviceUnits(4))
+            Dim lineY As Integer = CInt(c.Y + bigH / 2 + Dpi.Px(Me, 4))
             Using sw As New SolidBrush(current.Colour), swRim As New Pen(Draw.Mix(current.Colour, Color.Black, 0.3))
                 g.FillEllipse(sw, lineX, lineY + 2, gap, gap)
                 g.DrawEllipse(swRim, lineX, lineY + 2, gap, gap)
             End Using
-            TextRenderer.DrawText(g, pct, smallPhase, New Point(lineX + gap + LogicalToDeviceUnits(6), lineY), p.Ink)
+            TextRenderer.DrawText(g, pct, smallPhase, New Point(lineX + gap + Dpi.Px(Me, 6), lineY), p.Ink)
         End Using
     End Sub
 
@@ -402,7 +402,7 @@ Public Class DaylightDial
         Dim p = PointAt(MinuteOf(h), TrackR)
         ' The hovered or dragged handle is drawn slightly larger.
         Dim radius As Single = HandleRadius * If(h = _hover OrElse h = _drag, 1.15F, 1.0F)
-        Using fill As New SolidBrush(colour), rim As New Pen(Color.White, CSng(LogicalToDeviceUnits(2)))
+        Using fill As New SolidBrush(colour), rim As New Pen(Color.White, CSng(Dpi.Px(Me, 2)))
             g.FillEllipse(fill, p.X - radius, p.Y - radius, radius * 2, radius * 2)
             g.DrawEllipse(rim, p.X - radius, p.Y - radius, radius * 2, radius * 2)
         End Using

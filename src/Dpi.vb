@@ -5,7 +5,10 @@ Public NotInheritable Class Dpi
     End Sub
 
     Public Shared Function Factor(c As Control) As Single
-        Return c.DeviceDpi / 96.0F
+        ' The DPI of the screen, read from a Graphics of the desktop.
+        Using g = Graphics.FromHwnd(IntPtr.Zero)
+            Return g.DpiX / 96.0F
+        End Using
     End Function
 
     ''' <summary>

@@ -132,10 +132,10 @@ Public Class MainForm : Inherits Form
         End If
     End Sub
 
-    Protected Overrides Sub OnDpiChanged(e As DpiChangedEventArgs)
-        ' Cancelling the event stops the automatic rescale on a DPI change.
-        e.Cancel = True
-        MyBase.OnDpiChanged(e)
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        ' Swallowing WM_DPICHANGED stops the automatic rescale on a DPI change.
+        If m.Msg = &H2E0 Then Return
+        MyBase.WndProc(m)
     End Sub
 
     Private Sub SaveWindow()

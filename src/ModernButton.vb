@@ -190,12 +190,12 @@ Public Class ModernButton
     ''' 34×34.
     ''' </summary>
     Public Overrides Function GetPreferredSize(proposedSize As Size) As Size
-        If _iconOnly Then Return New Size(LogicalToDeviceUnits(34), LogicalToDeviceUnits(34))
+        If _iconOnly Then Return New Size(Dpi.Px(Me, 34), Dpi.Px(Me, 34))
 
         Dim textW = TextRenderer.MeasureText(Text, Font).Width
-        Dim w = textW + LogicalToDeviceUnits(28)
-        If HasIcon Then w += TextRenderer.MeasureText(_icon, Fonts.Icon).Width + LogicalToDeviceUnits(2)
-        Return New Size(w, LogicalToDeviceUnits(36))
+        Dim w = textW + Dpi.Px(Me, 28)
+        If HasIcon Then w += TextRenderer.MeasureText(_icon, Fonts.Icon).Width + Dpi.Px(Me, 2)
+        Return New Size(w, Dpi.Px(Me, 36))
     End Function
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
@@ -249,7 +249,7 @@ Public Class ModernButton
 
         ' The half-pixel inset keeps the antialiased outline inside the client area. The
         ' radius is 6 logical pixels.
-        Using path = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), LogicalToDeviceUnits(6))
+        Using path = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), Dpi.Px(Me, 6))
             ' Fully transparent fills are skipped because the background was already cleared.
             If fill.A > 0 Then
                 Using br As New SolidBrush(fill)

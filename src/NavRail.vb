@@ -120,21 +120,21 @@ Public Class NavRail
 
     Private ReadOnly Property ItemHeight As Integer
         Get
-            Return LogicalToDeviceUnits(44)
+            Return Dpi.Px(Me, 44)
         End Get
     End Property
 
     Private ReadOnly Property TopArea As Integer
         Get
-            Return LogicalToDeviceUnits(72)
+            Return Dpi.Px(Me, 72)
         End Get
     End Property
 
     Private ReadOnly Property ToggleRect As Rectangle
         Get
-            Return New Rectangle(LogicalToDeviceUnits(10),
-                                 Height - LogicalToDeviceUnits(44),
-                                 LogicalToDeviceUnits(40), LogicalToDeviceUnits(36))
+            Return New Rectangle(Dpi.Px(Me, 10),
+                                 Height - Dpi.Px(Me, 44),
+                                 Dpi.Px(Me, 40), Dpi.Px(Me, 36))
         End Get
     End Property
 
@@ -144,22 +144,22 @@ Public Class NavRail
     ''' hovered or clicked until it is painted.
     ''' </summary>
     Private Sub LayoutItems()
-        Dim x = LogicalToDeviceUnits(8)
+        Dim x = Dpi.Px(Me, 8)
         Dim y = TopArea
         ' Visible top items stack downward from under the logo area, each taking ItemHeight plus a
         ' 2-unit gap; at 96 DPI that is 44 + 2 = 46 px per item, starting at y = 72.
         For Each i In _items.Where(Function(z) z.Visible AndAlso Not z.AtBottom)
             i.Bounds = New Rectangle(x, y, Width - x * 2, ItemHeight)
-            y += ItemHeight + LogicalToDeviceUnits(2)
+            y += ItemHeight + Dpi.Px(Me, 2)
         Next
         Dim bottoms = _items.Where(Function(z) z.Visible AndAlso z.AtBottom).ToList()
         ' Bottom items are stacked upward so the last one ends 52 units above the bottom edge,
         ' above the collapse toggle (which starts 44 units up). At 96 DPI with two bottom items,
         ' the first starts at Height - 52 - 2 * 46 = Height - 144.
-        Dim by = Height - LogicalToDeviceUnits(52) - bottoms.Count * (ItemHeight + LogicalToDeviceUnits(2))
+        Dim by = Height - Dpi.Px(Me, 52) - bottoms.Count * (ItemHeight + Dpi.Px(Me, 2))
         For Each i In bottoms
             i.Bounds = New Rectangle(x, by, Width - x * 2, ItemHeight)
-            by += ItemHeight + LogicalToDeviceUnits(2)
+            by += ItemHeight + Dpi.Px(Me, 2)
         Next
     End Sub
 
@@ -207,15 +207,15 @@ Public Class NavRail
         LayoutItems()
 
         ' logo mark + title
-        Dim mr = LogicalToDeviceUnits(14)
-        Dim cx = LogicalToDeviceUnits(30)
+        Dim mr = Dpi.Px(Me, 14)
+        Dim cx = Dpi.Px(Me, 30)
         ' Integer division centres the mark in the top area. At 96 DPI this is 72 \ 2 = 36.
         Dim cy = TopArea \ 2
         DrawSunMark(g, New PointF(cx, cy), mr, p.NavFore)
         If Not _collapsed Then
             Using f = New Font("Segoe UI Semibold", 13)
                 TextRenderer.DrawText(g, "PC Sunscreen", f,
-                                      New Rectangle(cx + mr + LogicalToDeviceUnits(10), 0,
+                                      New Rectangle(cx + mr + Dpi.Px(Me, 10), 0,
                                                     Width - cx - mr, TopArea),
                                       p.NavFore, TextFormatFlags.VerticalCenter Or TextFormatFlags.Left Or TextFormatFlags.EndEllipsis)
             End Using
@@ -229,7 +229,7 @@ Public Class NavRail
             ' The selected item is always filled, even when disabled. Hover fills only enabled
             ' items.
             If sel OrElse (i Is _hover AndAlso i.Enabled) Then
-                Using path = Draw.RoundedRect(New RectangleF(r.X, r.Y, r.Width, r.Height), LogicalToDeviceUnits(8))
+                Using path = Draw.RoundedRect(New RectangleF(r.X, r.Y, r.Width, r.Height), Dpi.Px(Me, 8))
                     Using b = New SolidBrush(If(sel, p.NavSelected, Color.FromArgb(28, p.NavFore)))
                         g.FillPath(b, path)
                     End Using
@@ -237,14 +237,14 @@ Public Class NavRail
             End If
             If sel Then
                 Using b = New SolidBrush(p.NavFore)
-                    g.FillRectangle(b, r.X, r.Y + LogicalToDeviceUnits(10), LogicalToDeviceUnits(3), r.Height - LogicalToDeviceUnits(20))
+                    g.FillRectangle(b, r.X, r.Y + Dpi.Px(Me, 10), Dpi.Px(Me, 3), r.Height - Dpi.Px(Me, 20))
                 End Using
             End If
             ' Disabled items use the muted colour at alpha 110. A selected item still uses
             ' NavFore, whether or not it is enabled.
             Dim fore = If(Not i.Enabled, Color.FromArgb(110, p.NavMuted),
                            If(sel, p.NavFore, p.NavMuted))
-            Dim iconRect = New Rectangle(r.X + LogicalToDeviceUnits(6), r.Y, LogicalToDeviceUnits(32), r.Height)
+            Dim iconRect = New Rectangle(r.X + Dpi.Px(Me, 6), r.Y, Dpi.Px(Me, 32), r.Height)
             ' Without an icon font the glyphs are skipped, but labels and badges are still drawn.
             If Fonts.Icon IsNot Nothing Then
                 TextRenderer.DrawText(g, i.Glyph, Fonts.Icon, iconRect,
@@ -253,7 +253,7 @@ Public Class NavRail
             End If
             If Not _collapsed Then
                 TextRenderer.DrawText(g, Loc.T(i.Key), Font,
-                                      New Rectangle(iconRect.Right + LogicalToDeviceUnits(8), r.Y,
+                                      New Rectangle(iconRect.Right + Dpi.Px(Me, 8), r.Y,
                                                     r.Right - iconRect.Right - 12, r.Height),
                                       If(sel, p.NavFore, fore),
                                       TextFormatFlags.VerticalCenter Or TextFormatFlags.Left Or TextFormatFlags.EndEllipsis)
@@ -261,9 +261,9 @@ Public Class NavRail
                 ' treated as no badge.
                 If i.Badge <> "" Then
                     Dim sz = TextRenderer.MeasureText(i.Badge, Fonts.SmallStrong)
-                    Dim br = New Rectangle(r.Right - sz.Width - LogicalToDeviceUnits(14),
-                                           r.Y + (r.Height - LogicalToDeviceUnits(20)) \ 2,
-                                           sz.Width + 8, LogicalToDeviceUnits(20))
+                    Dim br = New Rectangle(r.Right - sz.Width - Dpi.Px(Me, 14),
+                                           r.Y + (r.Height - Dpi.Px(Me, 20)) \ 2,
+                                           sz.Width + 8, Dpi.Px(Me, 20))
                     Using path = Draw.RoundedRect(br, br.Height / 2.0F)
                         Using b = New SolidBrush(Color.FromArgb(50, p.NavFore))
                             g.FillPath(b, path)

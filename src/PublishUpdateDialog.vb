@@ -20,11 +20,12 @@ Public Class PublishUpdateDialog
     Private Shared Function PasswordMatches(entered As String) As Boolean
         ' The salt goes in front of the password and the UTF-8 bytes are hashed. Changing the
         ' salt, its order or the encoding means PasswordHash must be recomputed.
-        Dim hash As String = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(PasswordSalt & entered)))
-        ' Compares in fixed time over both 64-character hex strings. Convert.ToHexString gives
-        ' uppercase, so the stored hash must stay uppercase or no password can match.
-        Return CryptographicOperations.FixedTimeEquals(
-            Encoding.ASCII.GetBytes(hash), Encoding.ASCII.GetBytes(PasswordHash))
+        Dim hash As String = BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(PasswordSalt & entered))).Replace("-", "")
+        ' Compares in fixed time over both 64-character hex strings: every byte pair is looked at.
+        ' BitConverter gives uppercase, so the stored hash must stay uppercase or no password can
+        ' match.
+        Dim a = Encoding.ASCII.GetBytes(hash), b = Encoding.ASCII.GetBytes(PasswordHash)
+        Return a.Length = b.Length AndAlso a.Zip(b, Function(x, y) x Xor y).Aggregate(0, Function(diff, d) diff Or d) = 0
     End Function
 
     ''' <summary>Checks the password and opens the control only with the correct one. After 3 bad
@@ -514,7 +515,7 @@ Public Class PublishUpdateDialog
             ' BeginOutputReadLine and BeginErrorReadLine must follow Start, or they throw.
             proc.BeginOutputReadLine()
             proc.BeginErrorReadLine()
-            Await proc.WaitForExitAsync()
+            Await Task.Run(Sub() proc.WaitForExit())
             Return proc.ExitCode
         End Using
     End Function

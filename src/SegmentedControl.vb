@@ -54,8 +54,8 @@ Public Class SegmentedControl
     Public Overrides Function GetPreferredSize(proposedSize As Size) As Size
         ' This must match SegmentRects: each text width plus 28 logical px, plus a 2 px inset on
         ' each side. For texts 50 and 70 px wide at 96 DPI, that is 78 + 98 + 4 = 180.
-        Dim total = _texts.Sum(Function(t) TextRenderer.MeasureText(t, Font).Width + LogicalToDeviceUnits(28)) + 4
-        Return New Size(Math.Max(total, LogicalToDeviceUnits(40)), LogicalToDeviceUnits(34))
+        Dim total = _texts.Sum(Function(t) TextRenderer.MeasureText(t, Font).Width + Dpi.Px(Me, 28)) + 4
+        Return New Size(Math.Max(total, Dpi.Px(Me, 40)), Dpi.Px(Me, 34))
     End Function
 
     Public Property SelectedIndex As Integer
@@ -87,7 +87,7 @@ Public Class SegmentedControl
         ' Starts at 2 to match the inset counted in GetPreferredSize.
         Dim x = 2
         For Each t In _texts
-            Dim w = TextRenderer.MeasureText(t, Font).Width + LogicalToDeviceUnits(28)
+            Dim w = TextRenderer.MeasureText(t, Font).Width + Dpi.Px(Me, 28)
             rects.Add(New Rectangle(x, 2, w, Height - 4))
             x += w
         Next
@@ -150,7 +150,7 @@ Public Class SegmentedControl
         g.Clear(Draw.ParentBack(Me))
         g.SmoothingMode = SmoothingMode.AntiAlias
         ' The 0.5 offsets put the 1 px border on pixel centers for a crisp antialiased line.
-        Using outer = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), LogicalToDeviceUnits(8)), bg As New SolidBrush(p.SurfaceAlt), br As New Pen(If(Focused, p.Primary, p.Border))
+        Using outer = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), Dpi.Px(Me, 8)), bg As New SolidBrush(p.SurfaceAlt), br As New Pen(If(Focused, p.Primary, p.Border))
             g.FillPath(bg, outer) : g.DrawPath(br, outer)
         End Using
         Dim rects = SegmentRects()
@@ -158,7 +158,7 @@ Public Class SegmentedControl
             Dim r = rects(i), sel = (i = _selected)
             If sel OrElse i = _hover Then
                 ' The hover fill is the surface color mixed 6% toward the ink color.
-                Using seg = Draw.RoundedRect(New RectangleF(r.X + 1, r.Y + 1, r.Width - 2, r.Height - 2), LogicalToDeviceUnits(6)), sb As New SolidBrush(If(sel, If(Enabled, p.Primary, p.Disabled), Draw.Mix(p.SurfaceAlt, p.Ink, 0.06)))
+                Using seg = Draw.RoundedRect(New RectangleF(r.X + 1, r.Y + 1, r.Width - 2, r.Height - 2), Dpi.Px(Me, 6)), sb As New SolidBrush(If(sel, If(Enabled, p.Primary, p.Disabled), Draw.Mix(p.SurfaceAlt, p.Ink, 0.06)))
                     g.FillPath(sb, seg)
                 End Using
             End If

@@ -33,7 +33,7 @@ Public Class SettingsScreen : Inherits ScreenBase
         _language.Width = 220
         ' Items are added in enum order, so a list index maps back to AppLanguage only while the
         ' enum values run 0, 1, 2… without gaps.
-        For Each l As AppLanguage In [Enum].GetValues(Of AppLanguage)()
+        For Each l As AppLanguage In [Enum].GetValues(GetType(AppLanguage))
             _language.Items.Add(Loc.NativeName(l))
         Next
         Dim langCol = Ui.Stack("settings.language", _language)

@@ -14,7 +14,7 @@ Public Class StatusChip : Inherits Control : Implements IThemed
     Public Overrides Function GetPreferredSize(proposedSize As Size) As Size
         ' Width is the text plus 36 logical units for the dot and padding, or 58 with a swatch.
         ' Height is 30. For 60 px of text at 100%: 96 without a swatch, 118 with one.
-        Return New Size(TextRenderer.MeasureText(Text, Font).Width + LogicalToDeviceUnits(If(_swatch.IsEmpty, 36, 58)), LogicalToDeviceUnits(30))
+        Return New Size(TextRenderer.MeasureText(Text, Font).Width + Dpi.Px(Me, If(_swatch.IsEmpty, 36, 58)), Dpi.Px(Me, 30))
     End Function
 
     Public Property State As ChipState
@@ -85,18 +85,18 @@ Public Class StatusChip : Inherits Control : Implements IThemed
         Using path = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), (Height - 1) / 2.0F)
             Using b As New SolidBrush(soft) : g.FillPath(b, path) : End Using
         End Using
-        Dim d = LogicalToDeviceUnits(8)
+        Dim d = Dpi.Px(Me, 8)
         ' An 8-unit dot at x 12, centred vertically.
-        Using b As New SolidBrush(ink) : g.FillEllipse(b, LogicalToDeviceUnits(12), (Height - d) \ 2, d, d) : End Using
+        Using b As New SolidBrush(ink) : g.FillEllipse(b, Dpi.Px(Me, 12), (Height - d) \ 2, d, d) : End Using
         ' The text starts at 26 units. It keeps 4 px clear on the right, or 30 units when a swatch
         ' is shown.
-        Dim swatchSpace = If(_swatch.IsEmpty, 4, LogicalToDeviceUnits(30))
-        TextRenderer.DrawText(g, Text, Font, New Rectangle(LogicalToDeviceUnits(26), 0, Width - LogicalToDeviceUnits(26) - swatchSpace, Height), p.Ink, TextFormatFlags.VerticalCenter)
+        Dim swatchSpace = If(_swatch.IsEmpty, 4, Dpi.Px(Me, 30))
+        TextRenderer.DrawText(g, Text, Font, New Rectangle(Dpi.Px(Me, 26), 0, Width - Dpi.Px(Me, 26) - swatchSpace, Height), p.Ink, TextFormatFlags.VerticalCenter)
         If Not _swatch.IsEmpty Then
-            Dim s = LogicalToDeviceUnits(16)
+            Dim s = Dpi.Px(Me, 16)
             ' The swatch is 16 units wide, 9 units from the right edge, with an outline 30% darker
             ' than its fill.
-            Dim r As New Rectangle(Width - s - LogicalToDeviceUnits(9), (Height - s) \ 2, s, s)
+            Dim r As New Rectangle(Width - s - Dpi.Px(Me, 9), (Height - s) \ 2, s, s)
             Using b As New SolidBrush(_swatch), edge As New Pen(Draw.Mix(_swatch, Color.Black, 0.3))
                 g.FillEllipse(b, r) : g.DrawEllipse(edge, r)
             End Using

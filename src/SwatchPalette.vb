@@ -63,7 +63,7 @@ Public Class SwatchPalette
     Private Function Rects() As List(Of Rectangle)
         ' Wraps into rows. At 96 DPI with Width 200, perRow = 208 \ 38 = 5, so five colours plus
         ' "+" take two rows. Each cell is offset by 2 pixels to leave room for the ring.
-        Dim s = LogicalToDeviceUnits(Swatch), spacing = LogicalToDeviceUnits(Gap)
+        Dim s = Dpi.Px(Me, Swatch), spacing = Dpi.Px(Me, Gap)
         Dim perRow = Math.Max(1, (Width + spacing) \ (s + spacing)) ' always at least one swatch wide
         Dim list = New List(Of Rectangle)
         For i = 0 To _colours.Length ' the last cell is the "+" custom button
@@ -178,7 +178,7 @@ Public Class SwatchPalette
                 g.FillEllipse(b, rc) : g.DrawEllipse(edge, rc)
             End Using
             If matched OrElse i = _hover Then
-                Dim halo = Rectangle.Inflate(rc, LogicalToDeviceUnits(3), LogicalToDeviceUnits(3))
+                Dim halo = Rectangle.Inflate(rc, Dpi.Px(Me, 3), Dpi.Px(Me, 3))
                 ' Clamps the halo to the control, so a swatch on the edge gets a squeezed ring
                 ' rather than a clipped one.
                 halo.Intersect(New Rectangle(0, 0, Width - 1, Height - 1))

@@ -53,7 +53,8 @@ Public Class TextField
     End Property
 
     Public Sub SetPlaceholder(key As String)
-        Loc.OnChange(Me, Sub() Box.PlaceholderText = Loc.T(key))
+        ' EM_SETCUEBANNER shows the text in the empty box.
+        Loc.OnChange(Me, Sub() NativeMethods.SendMessage(Box.Handle, &H1501, IntPtr.Zero, Loc.T(key)))
     End Sub
 
     Public Sub ApplyTheme(p As Palette) Implements IThemed.ApplyTheme

@@ -106,7 +106,7 @@ Public Class TileButton
         Dim fill = If(_pressed, p.PrimarySoft, If(_hover, Draw.Mix(p.Surface, accent, 0.06), p.Surface))
         Dim edge = If(_hover OrElse Focused, accent, p.Border)
 
-        Using path = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), LogicalToDeviceUnits(10))
+        Using path = Draw.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), Dpi.Px(Me, 10))
             Using b As New SolidBrush(fill)
                 g.FillPath(b, path)
             End Using
@@ -119,8 +119,8 @@ Public Class TileButton
 
         ' Example at 100% on a 230 px tile: textX = 16 + 40 + 12 = 68. The title is 230 − 68 −
         ' 8 = 154 px wide and 22 px tall.
-        Dim pad = LogicalToDeviceUnits(16)
-        Dim iconSize = LogicalToDeviceUnits(40)
+        Dim pad = Dpi.Px(Me, 16)
+        Dim iconSize = Dpi.Px(Me, 40)
         Dim iconRect = New Rectangle(pad, pad, iconSize, iconSize)
         Using ib As New SolidBrush(If(Enabled, Draw.Mix(p.Surface, accent, 0.16), p.SurfaceAlt))
             g.FillEllipse(ib, iconRect)
@@ -130,13 +130,13 @@ Public Class TileButton
                                   TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPadding)
         End If
 
-        Dim textX = pad + iconSize + LogicalToDeviceUnits(12)
-        Dim titleRect = New Rectangle(textX, pad, Width - textX - pad \ 2, LogicalToDeviceUnits(22))
+        Dim textX = pad + iconSize + Dpi.Px(Me, 12)
+        Dim titleRect = New Rectangle(textX, pad, Width - textX - pad \ 2, Dpi.Px(Me, 22))
         TextRenderer.DrawText(g, Text, Fonts.Section, titleRect, If(Enabled, p.Ink, p.Disabled),
                               TextFormatFlags.Left Or TextFormatFlags.Top Or TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPadding)
         ' The description starts 4 px under the title, wraps, and ellipsizes in the remaining
         ' height. It stays Muted even when the tile is disabled.
-        Dim descRect = New Rectangle(textX, titleRect.Bottom + LogicalToDeviceUnits(4), Width - textX - pad \ 2,
+        Dim descRect = New Rectangle(textX, titleRect.Bottom + Dpi.Px(Me, 4), Width - textX - pad \ 2,
                                      Height - titleRect.Bottom - pad \ 2)
         TextRenderer.DrawText(g, _description, Fonts.Small, descRect, p.Muted,
                               TextFormatFlags.Left Or TextFormatFlags.Top Or TextFormatFlags.WordBreak _

@@ -10,7 +10,7 @@ Imports System.Drawing.Drawing2D
 ''' the right – press Enter or Tab and it settles, so typing "20" and
 ''' tabbing on reads it as 20:00.
 ''' </summary>
-<System.ComponentModel.DefaultEvent(NameOf(ValueChanged))>
+<System.ComponentModel.DefaultEvent(NameOf(TimeStepper.ValueChanged))>
 Public Class TimeStepper
     Inherits Control
     Implements IThemed
@@ -82,7 +82,7 @@ Public Class TimeStepper
         Get
             ' Buttons are at most as wide as the control is tall, and never wider than 36 logical
             ' pixels.
-            Return Math.Min(Height, LogicalToDeviceUnits(36))
+            Return Math.Min(Height, Dpi.Px(Me, 36))
         End Get
     End Property
 
@@ -252,7 +252,7 @@ Public Class TimeStepper
         ' The half-pixel offset centres the 1 px outline on pixels; the −1.5 keeps the right and
         ' bottom edges inside the control.
         Dim card As New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F)
-        Dim radius As Integer = LogicalToDeviceUnits(6)
+        Dim radius As Integer = Dpi.Px(Me, 6)
         Using path = Draw.RoundedRect(card, radius)
             Using fill As New SolidBrush(p.InputBack), border As New Pen(If(Focused, p.Primary, p.Border), If(Focused, 1.6F, 1.0F))
                 g.FillPath(fill, path)

@@ -143,9 +143,10 @@ Friend Class TintWindow
     ''' positioned in physical pixels by the engine. On mixed-DPI multi-monitor
     ''' setups Windows would auto-scale it on every move and it would come back
     ''' with a wrong size on the wrong screen.</summary>
-    Protected Overrides Sub OnDpiChanged(e As DpiChangedEventArgs)
-        e.Cancel = True
-        MyBase.OnDpiChanged(e)
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        ' WM_DPICHANGED is swallowed, so the framework never rescales it.
+        If m.Msg = &H2E0 Then Return
+        MyBase.WndProc(m)
     End Sub
 
     ''' <summary>Update the tint colour, opacity, placement and screen rectangle

@@ -19,8 +19,8 @@ Public NotInheritable Class Toast
         ' Text wraps at 360 device pixels. The size is at least 260×56 logical pixels, with room
         ' for the strip and icon: at 96 DPI, text of 200×20 gives 276×56.
         Dim textSize = TextRenderer.MeasureText(message, Font, New Size(360, 0), TextFormatFlags.WordBreak)
-        Size = New Size(Math.Max(LogicalToDeviceUnits(260), textSize.Width + LogicalToDeviceUnits(76)),
-                        Math.Max(LogicalToDeviceUnits(56), textSize.Height + LogicalToDeviceUnits(32)))
+        Size = New Size(Math.Max(Dpi.Px(Me, 260), textSize.Width + Dpi.Px(Me, 76)),
+                        Math.Max(Dpi.Px(Me, 56), textSize.Height + Dpi.Px(Me, 32)))
         ' UserPaint means OnPaint draws the whole surface; nothing is painted by the system.
         SetStyle(ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint, True)
         _timer.Interval = 20
@@ -63,7 +63,7 @@ Public NotInheritable Class Toast
         Dim toast As New Toast(message, kind, durationMs)
         Dim work = Screen.FromControl(owner).WorkingArea
         Dim o = owner.RectangleToScreen(owner.ClientRectangle)
-        Dim gap = toast.LogicalToDeviceUnits(20)
+        Dim gap = Dpi.Px(toast, 20)
         ' Bottom-right of the owner's client area, kept inside the working area of the owner's
         ' screen, with a 20-logical-pixel gap.
         Dim x = Math.Min(o.Right, work.Right) - toast.Width - gap
@@ -104,16 +104,16 @@ Public NotInheritable Class Toast
         Using br = New SolidBrush(strip)
             ' A 4-px accent strip sits on the left edge. The icon occupies 14–46 px, and the text
             ' runs from 54 px to 12 px short of the right edge.
-            g.FillRectangle(br, 0, 0, LogicalToDeviceUnits(4), Height)
+            g.FillRectangle(br, 0, 0, Dpi.Px(Me, 4), Height)
         End Using
         ' Without the icon font only the icon is skipped; the message is still drawn.
         If Fonts.IconLarge IsNot Nothing Then
             TextRenderer.DrawText(g, iconGlyph, Fonts.IconLarge,
-                New Rectangle(LogicalToDeviceUnits(14), 0, LogicalToDeviceUnits(32), Height), strip,
+                New Rectangle(Dpi.Px(Me, 14), 0, Dpi.Px(Me, 32), Height), strip,
                 TextFormatFlags.VerticalCenter Or TextFormatFlags.HorizontalCenter)
         End If
         TextRenderer.DrawText(g, _message, Font,
-            New Rectangle(LogicalToDeviceUnits(54), 0, Width - LogicalToDeviceUnits(66), Height), p.Ink,
+            New Rectangle(Dpi.Px(Me, 54), 0, Width - Dpi.Px(Me, 66), Height), p.Ink,
             TextFormatFlags.WordBreak Or TextFormatFlags.VerticalCenter)
     End Sub
 

@@ -138,7 +138,7 @@ Public Class ToggleSwitch
         g.Clear(parentBack)
         g.SmoothingMode = SmoothingMode.AntiAlias
 
-        Dim trackH = LogicalToDeviceUnits(20), trackW = LogicalToDeviceUnits(38)
+        Dim trackH = Dpi.Px(Me, 20), trackW = Dpi.Px(Me, 38)
         ' Integer division centers the track vertically.
         Dim trackY = (Height - trackH) \ 2
         Dim track As New RectangleF(1, trackY, trackW, trackH)
@@ -152,9 +152,9 @@ Public Class ToggleSwitch
 
         ' The knob is the track height minus 6 logical px, leaving 3 px around it. At 96 DPI the
         ' knob is 14 px and travels 18 px, with kx running from 4 to 22.
-        Dim knob = trackH - LogicalToDeviceUnits(6), kx = track.X + LogicalToDeviceUnits(3) + (trackW - knob - LogicalToDeviceUnits(6)) * _anim
+        Dim knob = trackH - Dpi.Px(Me, 6), kx = track.X + Dpi.Px(Me, 3) + (trackW - knob - Dpi.Px(Me, 6)) * _anim
         Using br As New SolidBrush(Color.White)
-            g.FillEllipse(br, kx, trackY + LogicalToDeviceUnits(3), knob, knob)
+            g.FillEllipse(br, kx, trackY + Dpi.Px(Me, 3), knob, knob)
         End Using
 
         ' The focus ring sits 2 px outside the track, with a radius of half its height to stay
@@ -168,7 +168,7 @@ Public Class ToggleSwitch
         If Text <> "" Then
             ' The label starts 10 logical px right of the track and is ellipsized if it runs past
             ' the width.
-            Dim tx = CInt(track.Right) + LogicalToDeviceUnits(10)
+            Dim tx = CInt(track.Right) + Dpi.Px(Me, 10)
             TextRenderer.DrawText(g, Text, Font, New Rectangle(tx, 0, Width - tx, Height), If(Enabled, Me.ForeColorFor(p), p.Disabled), TextFormatFlags.Left Or TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis)
         End If
     End Sub

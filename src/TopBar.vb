@@ -131,10 +131,10 @@ Public Class TopBar
 
     Private Sub RefreshChips()
         Dim s = AppHost.Sunscreen
-        ' The chip shows Active while the tint is showing, Override when it is on but not showing,
-        ' and Off otherwise.
-        _status.State = If(s.IsShowing, ChipState.Active,
-                        If(s.IsOn, ChipState.Override, ChipState.Off))
+        ' The chip shows Good while the tint is showing, Warning when it is on but paused, and
+        ' Neutral when it is off.
+        _status.State = If(s.IsShowing, ChipState.Good,
+                        If(s.IsOn, ChipState.Warning, ChipState.Neutral))
         _status.Text = s.StatusText()
         ' Color.Empty clears the swatch while no tint is showing.
         _status.Swatch = If(s.IsShowing, s.TintNow(0).Colour, Color.Empty)

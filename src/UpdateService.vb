@@ -128,7 +128,7 @@ Public NotInheritable Class UpdateService
         ' Gives up on reading the manifest after 20 seconds.
         Using linked = Threading.CancellationTokenSource.CreateLinkedTokenSource(ct)
             linked.CancelAfter(TimeSpan.FromSeconds(20))
-            Dim json = Await Http.GetStringAsync(fresh, linked.Token)
+            Dim json = Await (Await Http.GetAsync(fresh, linked.Token)).EnsureSuccessStatusCode().Content.ReadAsStringAsync()
             Return ParseManifest(json, url)
         End Using
     End Function
@@ -149,13 +149,13 @@ Public NotInheritable Class UpdateService
             response.EnsureSuccessStatusCode()
 
             Dim total = If(response.Content.Headers.ContentLength, info.Size)
-            Using src = Await response.Content.ReadAsStreamAsync(ct), dest = IO.File.Create(part)
+            Using src = Await response.Content.ReadAsStreamAsync(), dest = IO.File.Create(part)
                 Dim buffer(81919) As Byte, got As Long = 0, last As Integer = -1
                 Dim read As Integer
                 Do
-                    read = Await src.ReadAsync(buffer.AsMemory(0, buffer.Length), ct)
+                    read = Await src.ReadAsync(buffer, 0, buffer.Length, ct)
                     If read = 0 Then Exit Do
-                    Await dest.WriteAsync(buffer.AsMemory(0, read), ct)
+                    Await dest.WriteAsync(buffer, 0, read, ct)
                     got += read
                     If total > 0 Then
                         Dim percent = CInt(Math.Min(100, got * 100 \ total))
@@ -188,7 +188,7 @@ Public NotInheritable Class UpdateService
     ''' <summary>The sha256 fingerprint of a file, as uppercase hex.</summary>
     Public Shared Function FileSha256(file As String) As String
         Using fs = IO.File.OpenRead(file)
-            Return Convert.ToHexString(SHA256.HashData(fs))
+            Return BitConverter.ToString(SHA256.Create().ComputeHash(fs)).Replace("-", "")
         End Using
     End Function
 
@@ -200,8 +200,8 @@ Public NotInheritable Class UpdateService
     ''' finished, the batch file starts the program again.
     ''' </summary>
     Public Shared Sub StartInstall(msiFile As String)
-        Dim pid = Environment.ProcessId
-        Dim self = If(Environment.ProcessPath, IO.Path.Combine(AppContext.BaseDirectory, "PC Sunscreen.exe"))
+        Dim pid = Process.GetCurrentProcess().Id
+        Dim self = If(Reflection.Assembly.GetEntryAssembly()?.Location, IO.Path.Combine(AppContext.BaseDirectory, "PC Sunscreen.exe"))
         Dim logFile = IO.Path.Combine(DownloadFolder, "install.log")
         Dim script = IO.Path.Combine(DownloadFolder, "install-update.cmd")
         Dim b As New StringBuilder()

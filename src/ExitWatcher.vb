@@ -1,0 +1,27 @@
+''' <summary>
+''' A hidden top-level window that hears Windows end the session, or an installer close the
+''' program, and saves everything before the process is ended.
+''' </summary>
+Public NotInheritable Class ExitWatcher
+    Inherits NativeWindow
+    Implements IDisposable
+
+    Private Const WM_ENDSESSION As Integer = &H16
+
+    Public Sub New()
+        CreateHandle(New CreateParams() With {.Caption = ""})
+    End Sub
+
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        ' A non-zero wParam means the session really ends; the Restart Manager sends the same.
+        If m.Msg = WM_ENDSESSION AndAlso m.WParam <> IntPtr.Zero Then
+            AppHost.ShutdownNow()
+            AppHost.RequestExit()
+        End If
+        MyBase.WndProc(m)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DestroyHandle()
+    End Sub
+End Class
