@@ -84,7 +84,7 @@ Public Module AppHost
     Private Function ReplaceRunningCopy(instanceLock As Threading.Mutex) As Boolean
         Dim others As List(Of Process)
         Try
-            others = Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(Reflection.Assembly.GetEntryAssembly().Location)).
+            others = Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(Reflection.Assembly.GetExecutingAssembly().Location)).
                 Where(Function(p) p.Id <> Process.GetCurrentProcess().Id).ToList()
         Catch
             others = New List(Of Process)
@@ -112,7 +112,7 @@ Public Module AppHost
 
     Private Function SameProgramFile(p As Process) As Boolean
         Try
-            Return String.Equals(p.MainModule.FileName, Reflection.Assembly.GetEntryAssembly().Location, StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(p.MainModule.FileName, Reflection.Assembly.GetExecutingAssembly().Location, StringComparison.OrdinalIgnoreCase)
         Catch
             ' A process whose path cannot be read counts as the same file, so it is never asked to
             ' exit.

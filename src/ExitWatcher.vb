@@ -22,6 +22,11 @@ Public NotInheritable Class ExitWatcher
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        DestroyHandle()
+        ' Mono's DestroyHandle throws InvalidCastException for a window that is not a control's
+        ' (XplatUIX11.DestroyWindow casts it to Control.ControlNativeWindow).
+        Try
+            DestroyHandle()
+        Catch ex As InvalidCastException
+        End Try
     End Sub
 End Class

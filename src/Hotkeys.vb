@@ -43,6 +43,10 @@ Public NotInheritable Class Hotkeys
 
     Public Sub Dispose() Implements IDisposable.Dispose
         SetEnabled(False)
-        DestroyHandle()
+        ' Mono throws here as in ExitWatcher.Dispose.
+        Try
+            DestroyHandle()
+        Catch ex As InvalidCastException
+        End Try
     End Sub
 End Class

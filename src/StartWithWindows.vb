@@ -20,7 +20,7 @@ Public NotInheritable Class StartWithWindows
         Set(value As Boolean)
             Using key = Registry.CurrentUser.CreateSubKey(RunKey)
                 If value Then
-                    key.SetValue(ValueName, $"""{Reflection.Assembly.GetEntryAssembly().Location}"" /tray")
+                    key.SetValue(ValueName, $"""{Reflection.Assembly.GetExecutingAssembly().Location}"" /tray")
                 Else
                     key.DeleteValue(ValueName, False)
                 End If

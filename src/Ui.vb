@@ -46,22 +46,23 @@ Public NotInheritable Class Ui
     End Function
 
     ''' <summary>
-    ''' Stack puts a muted caption above the field in a one-column table. A width of 0 keeps the
+    ''' Stack puts a muted caption above the field in a one-column stack. A width of 0 keeps the
     ''' field's own width.
     ''' </summary>
     Public Shared Function Stack(labelKey As String, field As Control, Optional width As Integer = 0) As Control
-        Dim t = New TableLayoutPanel() With {
-            .ColumnCount = 1,
-            .RowCount = 2,
+        ' A top-down flow, not a table: Mono's table reports the width on offer as its preferred
+        ' width, which pushed the next stack in a row out of view.
+        Dim t = New FlowLayoutPanel() With {
+            .FlowDirection = FlowDirection.TopDown,
+            .WrapContents = False,
             .AutoSize = True,
             .AutoSizeMode = AutoSizeMode.GrowAndShrink,
             .Margin = New Padding(0, 0, 16, 4),
             .BackColor = Color.Transparent
         }
-        t.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
         If width > 0 Then field.Width = width
-        t.Controls.Add(Label(labelKey, True), 0, 0)
-        t.Controls.Add(field, 0, 1)
+        t.Controls.Add(Label(labelKey, True))
+        t.Controls.Add(field)
         Return t
     End Function
 

@@ -8,6 +8,10 @@ Imports System.Threading
 Public NotInheritable Class App
     Private Shared _thread As Thread
     Private Shared _invoker As Control
+    Private Shared _running As Boolean
+    Private Shared ReadOnly _ready As New ManualResetEventSlim()
+    Private Shared ReadOnly _ended As New ManualResetEventSlim()
+    Private Shared ReadOnly _again As New AutoResetEvent(False)
 
     Private Sub New()
     End Sub
@@ -31,9 +35,12 @@ Public NotInheritable Class App
         Loop While Date.Now < until
     End Sub
 
-    ''' <summary>Starts the program unless it runs; one that was asked to exit is started anew.</summary>
+    ''' <summary>
+    ''' Starts the program unless it runs; one that was asked to exit is started anew on the same
+    ''' UI thread, since Mono posts to the first UI thread's synchronisation context.
+    ''' </summary>
     Private Shared Sub Start()
-        If _thread IsNot Nothing AndAlso _thread.IsAlive Then Return
+        If _running Then Return
         For Each flag In {"_exiting", "_shutDown"}
             GetType(AppHost).GetField(flag, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, False)
         Next
@@ -42,21 +49,36 @@ Public NotInheritable Class App
         If Not IO.File.Exists(AppSettings.SettingsFile) Then
             IO.File.WriteAllText(AppSettings.SettingsFile, "{""FirstRunDone"": true, ""UpdateCheckAtStart"": false, ""UpdateUrl"": ""http://127.0.0.1:9/update.json""}")
         End If
-        Dim ready As New ManualResetEventSlim()
-        _thread = New Thread(Sub()
-                                 _invoker = New Control()
-                                 _invoker.CreateControl()
-                                 _invoker.BeginInvoke(New Action(Sub() ready.Set()))
-                                 AppHost.Main({"/tray"})
-                             End Sub) With {.IsBackground = True}
-        _thread.SetApartmentState(ApartmentState.STA)
-        _thread.Start()
-        If Not ready.Wait(60000) Then Throw New TimeoutException("The program did not start")
+        _ready.Reset()
+        _ended.Reset()
+        _running = True
+        If _thread Is Nothing Then
+            _thread = New Thread(Sub()
+                                     _invoker = New Control()
+                                     _invoker.CreateControl()
+                                     Do
+                                         _invoker.BeginInvoke(New Action(Sub() _ready.Set()))
+                                         AppHost.Main({"/tray"})
+                                         _running = False
+                                         _ended.Set()
+                                         _again.WaitOne()
+                                     Loop
+                                 End Sub) With {.IsBackground = True}
+            _thread.SetApartmentState(ApartmentState.STA)
+            _thread.Start()
+            ' The program exits as a user would end it before the test run unloads it.
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub()
+                                                                 If _running Then _invoker.Invoke(New Action(AddressOf AppHost.RequestExit)) : _ended.Wait(10000)
+                                                             End Sub
+        Else
+            _again.Set()
+        End If
+        If Not _ready.Wait(60000) Then Throw New TimeoutException("The program did not start")
     End Sub
 
-    ''' <summary>Waits for the program's UI thread to end after it was asked to exit.</summary>
+    ''' <summary>Waits for the program to end after it was asked to exit.</summary>
     Public Shared Function Ended(ms As Integer) As Boolean
-        Return _thread.Join(ms)
+        Return _ended.Wait(ms)
     End Function
 
     ''' <summary>Calls a control's protected input handler, as a user's click or key would.</summary>
