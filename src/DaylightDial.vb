@@ -4,7 +4,7 @@ Imports System.Drawing.Drawing2D
 ''' <summary>
 ''' The 24-hour "Day" dial of the Schedule page: a band painted in the
 ''' colour the screen will shift to at each minute, three draggable handles
-''' (evening start, bedtime, wake) and a hand on the current minute.
+''' (evening start, bedtime, wake) and a hand on the shown minute.
 ''' Dragging a handle moves that time straight away, and the screen previews
 ''' the time under the handle while it moves.
 ''' </summary>
@@ -328,8 +328,9 @@ Public Class DaylightDial
             Next
         End Using
 
-        ' Current minute: a hand from the centre with a dot at each end.
-        Dim showNow As Double = DaylightSchedule.MinuteOfDay(DateTime.Now)
+        ' The shown minute (the clock, or the try-out time while it is previewed): a hand from the
+        ' centre with a dot at each end.
+        Dim showNow As Double = AppHost.Sunscreen.ShownMinute
         Using handPen As New Pen(p.Ink, CSng(Dpi.Px(Me, 2))) With {
             .EndCap = LineCap.Round, .StartCap = LineCap.Round}
             g.DrawLine(handPen, c, PointAt(showNow, R * 0.5F))
