@@ -248,6 +248,10 @@ Public Module AppHost
                     dlg.ShowDialog(mainWindow)
                 End If
             End Using
+            ' Under Mono, ExitThread posts its quit only while _context is the thread's current
+            ' context, which a modal dialog replaces with its own: an exit the dialog asked for
+            ' (to install) is therefore asked again here, after the dialog's loop has ended.
+            If _exiting Then _context?.ExitThread()
         Finally
             _updateWindowOpen = False
         End Try

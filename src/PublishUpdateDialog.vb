@@ -239,7 +239,7 @@ Public Class PublishUpdateDialog
         Dim settings As AppSettings = AppHost.Settings
         Dim url As String = txtUrl.Text.Trim()
         ' The built-in address is saved as empty, so only a different test address is stored.
-        settings.UpdateUrl = If(String.Equals(url, "https://downloads.example/updates/pcsunscreen/update.json", StringComparison.OrdinalIgnoreCase), _
+        settings.UpdateUrl = If(String.Equals(url, UpdateService.DefaultUpdateUrl, StringComparison.OrdinalIgnoreCase), _
             "", url)
         settings.PublishSolutionFolder = txtSolution.Text.Trim()
         settings.PublishOutputFolder = txtOutput.Text.Trim()

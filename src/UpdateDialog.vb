@@ -115,7 +115,8 @@ Public Class UpdateDialog
                 lblVersions.Text = Loc.F("update.thisVersion", UpdateService.CurrentVersionText)
             End If
             lblNotes.Visible = hasUpdate AndAlso txtNotes.Text.Trim() <> ""
-            txtNotes.Visible = lblNotes.Visible
+            ' Not read back from lblNotes.Visible, which reads False until the dialog is shown.
+            txtNotes.Visible = hasUpdate AndAlso txtNotes.Text.Trim() <> ""
             btnInstall.Visible = hasUpdate
             btnSkip.Visible = hasUpdate
             btnClose.Text = Loc.T(If(hasUpdate, "update.later", "common.close"))
