@@ -17,7 +17,8 @@ Public Class StartTests
         Dim logFile = Path.Combine(folder, "Logs", Date.Now.ToString("yyyy-MM-dd") & ".log")
         Using p = Process.Start(info)
             Try
-                Dim until = Date.Now.AddSeconds(60)
+                ' Killed well before the first automatic update check, 20 s after the start, could run.
+                Dim until = Date.Now.AddSeconds(15)
                 Do Until (File.Exists(logFile) AndAlso done()) OrElse p.HasExited OrElse Date.Now > until
                     Threading.Thread.Sleep(200)
                 Loop
