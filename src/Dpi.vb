@@ -4,10 +4,18 @@ Public NotInheritable Class Dpi
     Private Sub New()
     End Sub
 
+    ''' <summary>
+    ''' The DPI of the screen, read once from a Graphics of the desktop rather than on every Px.
+    ''' </summary>
+    Private Shared ReadOnly _screenDpi As Single = DesktopDpi()
+
     Public Shared Function Factor(c As Control) As Single
-        ' The DPI of the screen, read from a Graphics of the desktop.
+        Return _screenDpi / 96.0F
+    End Function
+
+    Private Shared Function DesktopDpi() As Single
         Using g = Graphics.FromHwnd(IntPtr.Zero)
-            Return g.DpiX / 96.0F
+            Return g.DpiX
         End Using
     End Function
 

@@ -201,7 +201,7 @@ Public NotInheritable Class UpdateService
     ''' </summary>
     Public Shared Sub StartInstall(msiFile As String)
         Dim pid = Process.GetCurrentProcess().Id
-        Dim self = If(Reflection.Assembly.GetExecutingAssembly().Location, IO.Path.Combine(AppContext.BaseDirectory, "PC Sunscreen.exe"))
+        Dim self = Reflection.Assembly.GetExecutingAssembly().Location
         Dim logFile = IO.Path.Combine(DownloadFolder, "install.log")
         Dim script = IO.Path.Combine(DownloadFolder, "install-update.cmd")
         Dim b As New StringBuilder()

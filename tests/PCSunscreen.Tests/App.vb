@@ -92,6 +92,23 @@ Public NotInheritable Class App
         window.GetType().GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(window, {m})
     End Sub
 
+    ''' <summary>
+    ''' Hands the first open form that match accepts to answer, from a timer on the UI thread, the
+    ''' way a user answers a modal window; it stops waiting after 10 s, or when disposed.
+    ''' </summary>
+    Public Shared Function WhenOpen(match As Func(Of Form, Boolean), answer As Action(Of Form)) As Windows.Forms.Timer
+        Dim t As New Windows.Forms.Timer() With {.Interval = 100}
+        Dim until = Date.Now.AddSeconds(10)
+        AddHandler t.Tick, Sub()
+                               Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(match)
+                               If f Is Nothing AndAlso Date.Now < until Then Return
+                               t.Stop()
+                               If f IsNot Nothing Then answer(f)
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
     ''' <summary>The first control of a type under parent, depth first.</summary>
     Public Shared Function Find(Of T As Control)(parent As Control, Optional match As Func(Of T, Boolean) = Nothing) As T
         For Each c As Control In parent.Controls

@@ -180,7 +180,7 @@ Public Class ScreenTests
             Dim screen = Show(Of ColoursScreen)("colours")
             Dim day = App.Find(Of SwatchPalette)(screen, Function(p) p.Colours Is ColourMath.DayColours)
             ' Under Mono the colour dialog is a form of its own: a base colour is clicked, then OK.
-            Using WhenOpen("DialogForm", Sub(f)
+            Using App.WhenOpen(Function(x) x.GetType().Name = "DialogForm", Sub(f)
                     App.Poke(App.Find(Of Control)(f, Function(c) c.GetType().Name = "SmallColorControl" AndAlso
                         CType(CallByName(c, "InternalColor", CallType.Get), Color).ToArgb() = Color.Yellow.ToArgb()), "OnClick", EventArgs.Empty)
                     App.Find(Of Button)(f, Function(b) b.Text = "OK").PerformClick()
@@ -256,23 +256,10 @@ Public Class ScreenTests
 
     ''' <summary>Answers the next message box with a button and keeps its message.</summary>
     Private Shared Function AnswerBox(button As String, seen As List(Of String)) As Timer
-        Return WhenOpen("MessageBoxForm", Sub(box)
+        Return App.WhenOpen(Function(x) x.GetType().Name = "MessageBoxForm", Sub(box)
                 seen.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
                 App.Find(Of Button)(box, Function(b) b.Text = button).PerformClick()
             End Sub)
-    End Function
-
-    ''' <summary>Handles the next modal form of a Mono type; disposing the timer stops the wait.</summary>
-    Private Shared Function WhenOpen(typeName As String, answer As Action(Of Form)) As Timer
-        Dim t As New Timer() With {.Interval = 100}
-        AddHandler t.Tick, Sub()
-                               Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.GetType().Name = typeName)
-                               If f Is Nothing Then Return
-                               t.Stop()
-                               answer(f)
-                           End Sub
-        t.Start()
-        Return t
     End Function
 End Class
 

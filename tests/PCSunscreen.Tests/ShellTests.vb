@@ -91,7 +91,7 @@ Public Class ShellTests
             For Each link In links
                 Dim seen = App.Run(Function()
                                        Dim text As String = Nothing
-                                       Answer(Sub(d)
+                                       App.WhenOpen(Function(x) x.Modal, Sub(d)
                                                   text = If(TryCast(d.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(d), String), d.GetType().Name)
                                                   d.Close()
                                               End Sub)
@@ -267,18 +267,5 @@ Public Class ShellTests
     ''' <summary>A key as the window's command key handling receives it.</summary>
     Private Shared Sub Key(f As Form, k As Keys)
         GetType(Form).GetMethod("ProcessCmdKey", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {New Message(), k})
-    End Sub
-
-    ''' <summary>Hands the next modal window that opens (within 10 s) to answer.</summary>
-    Private Shared Sub Answer(answer As Action(Of Form))
-        Dim timer As New Timer With {.Interval = 100}
-        Dim until = Date.Now.AddSeconds(10)
-        AddHandler timer.Tick, Sub()
-                                   Dim d = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Modal)
-                                   If d Is Nothing AndAlso Date.Now < until Then Return
-                                   timer.Dispose()
-                                   If d IsNot Nothing Then answer(d)
-                               End Sub
-        timer.Start()
     End Sub
 End Class
