@@ -197,7 +197,9 @@ Public Class UpdateDialog
 
         Try
             ' Created on the UI thread, so the callback runs there and may touch the controls.
+            ' It is posted, so it may run after the download ended; it does nothing then.
             Dim progress As New Progress(Of Integer)(Sub(percent As Integer)
+                                                          If _cts Is Nothing OrElse IsDisposed Then Return
                                                           ' ProgressBar.Value throws outside 0..100, so the
                                                           ' value is clamped. The status text still shows the
                                                           ' raw percent.

@@ -9,16 +9,28 @@ Public Class UpdateTests
     Private Shared ReadOnly Newest As New Version(Cur.Major, Cur.Minor, Cur.Build + 2, 0)
 
     <Fact>
-    Public Sub HelpCheckForUpdatesShowsNotesDownloadsInstallsAndExits()
-        Dim notes = "", status = ""
+    Public Sub HelpCheckForUpdatesShowsNotesRefusesAWrongHashDownloadsInstallsAndExits()
+        Dim notes = "", status = "", refused = "", waited = 0, msi As Byte() = Nothing
         If IO.Directory.Exists(UpdateService.DownloadFolder) Then IO.Directory.Delete(UpdateService.DownloadFolder, True)
         Dim dlg = Function() Application.OpenForms.OfType(Of UpdateDialog)().FirstOrDefault()
         Using server As New Server()
-            Dim msi = server.Release(Newer, "Line one" & vbLf & "Line two")
             Try
                 App.Run(Sub()
                     AppHost.ShowMainWindow("help")
                     Dim link = App.Find(Of ModernButton)(AppHost.MainWindowIfCreated, Function(b) b.Text = Loc.T("help.checkUpdates"))
+                    ' A wrong hash served: the download is refused, and its message stays.
+                    server.Release(Newer, "", hash:=New String("0"c, 64))
+                    Modal(Sub() Click(link),
+                          Function() Btn(dlg(), Loc.T("update.install")),
+                          Function()
+                              If Btn(dlg(), Loc.T("update.install")) Is Nothing Then Return Nothing
+                              waited += 1
+                              If waited < 5 Then Return Nothing
+                              refused = String.Join("|", Labels(dlg()))
+                              Return Btn(dlg(), Loc.T("update.later"))
+                          End Function)
+                    Assert.Contains(Loc.F("update.downloadFailed", Loc.T("update.wrongHash")), refused)
+                    msi = server.Release(Newer, "Line one" & vbLf & "Line two")
                     Modal(Sub() Click(link),
                           Function()
                               notes = App.Find(Of TextField)(dlg(), Function(t) t.Visible)?.Text
@@ -281,12 +293,12 @@ Public Class UpdateTests
             End Sub)
         End Sub
 
-        ''' <summary>Publishes version v with an installer of its own; returns the installer.</summary>
-        Public Function Release(v As Version, notes As String, Optional prefix As String = "") As Byte()
+        ''' <summary>Publishes version v with an installer of its own (and its hash unless one is given); returns the installer.</summary>
+        Public Function Release(v As Version, notes As String, Optional prefix As String = "", Optional hash As String = Nothing) As Byte()
             Dim msi = New Byte(200000) {}
             Call New Random(v.Build).NextBytes(msi)
             Dim file = UpdateService.InstallerFileName(v)
-            Dim json = $"{{""version"": ""{prefix}{v.ToString(3)}"", ""released"": ""2026-01-02"", ""file"": ""{file}"", ""size"": {msi.Length}, ""sha256"": ""{Sha(msi)}"", ""notes"": ""{notes.Replace(vbLf, "\n")}""}}"
+            Dim json = $"{{""version"": ""{prefix}{v.ToString(3)}"", ""released"": ""2026-01-02"", ""file"": ""{file}"", ""size"": {msi.Length}, ""sha256"": ""{If(hash, Sha(msi))}"", ""notes"": ""{notes.Replace(vbLf, "\n")}""}}"
             _files("/" & file) = msi
             _files("/update.json") = Text.Encoding.UTF8.GetBytes(json)
             Return msi
