@@ -353,12 +353,12 @@ Public Class DaylightDial
         Dim focus = If(_hoverMinute >= 0, _hoverMinute, showNow)
         Dim current = DaylightSchedule.TintAt(focus, S.EveningStart, S.Bedtime, S.WakeTime, S.MorningMinutes, tint)
         Dim phase = DaylightSchedule.PhaseAt(focus, S.EveningStart, S.Bedtime, S.WakeTime, S.MorningMinutes).Phase
-        ' The headline names the dragged handle, the hovered minute's phase,
-        ' or "now".
+        ' The headline names the dragged handle, the hovered or tried-out
+        ' minute's phase, or "now".
         Dim headline As String
         If _drag <> Marker.None Then
             headline = Loc.T(MarkerKey(_drag))
-        ElseIf _hoverMinute >= 0 Then
+        ElseIf _hoverMinute >= 0 OrElse AppHost.Sunscreen.Preview = PreviewKind.Time Then
             headline = SunscreenController.PhaseName(phase)
         Else
             headline = Loc.T("dial.now")
