@@ -206,6 +206,9 @@ Public NotInheritable Class UpdateService
         Dim script = IO.Path.Combine(DownloadFolder, "install-update.cmd")
         Dim b As New StringBuilder()
         b.AppendLine("@echo off")
+        ' cmd reads each following line in the console code page, so switch it to UTF-8, the
+        ' encoding the script is written in, and non-ASCII paths survive.
+        b.AppendLine("chcp 65001 >NUL")
         b.AppendLine("rem PC Sunscreen update: wait for the program to close, install, start it again")
         b.AppendLine(":wait")
         b.AppendLine($"tasklist /FI ""PID eq {pid}"" 2>NUL | find ""{pid}"" >NUL")
@@ -216,7 +219,7 @@ Public NotInheritable Class UpdateService
         b.AppendLine($"start """" /wait msiexec.exe /i ""{msiFile}"" /passive /norestart /l*v ""{logFile}""")
         b.AppendLine($"if exist ""{self}"" start """" ""{self}""")
 
-        IO.File.WriteAllText(script, b.ToString(), Encoding.Default)
+        IO.File.WriteAllText(script, b.ToString(), New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False))
         Log.Info($"Installing update {msiFile} (script {script})")
         Process.Start(New ProcessStartInfo("cmd.exe", $"/c ""{script}""") With {
             .UseShellExecute = False,
