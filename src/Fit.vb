@@ -74,7 +74,7 @@ Public NotInheritable Class Fit
                 ' floor is not DPI-scaled, and labels that are not auto-sized are left alone.
                 If lbl.AutoSize Then lbl.MaximumSize = New Size(Math.Max(40, childAvail), 0)
             ElseIf TypeOf c Is FlowLayoutPanel OrElse TypeOf c Is TableLayoutPanel Then
-                FitChildren(c, childAvail)
+                FitChildren(c, childAvail - c.Padding.Horizontal)
             Else
                 ' A fixed-width control keeps its design width whenever the
                 ' card has that much room, and shrinks only when the card is
@@ -88,9 +88,10 @@ Public NotInheritable Class Fit
                     _designed.Add(c, v)
                 End If
                 Dim design = CInt(v)
-                ' Design 300 with 220 available gives 220, and with 500 available gives 300. The
-                ' minimum wins, so with less room than it the control stays at the minimum.
-                Dim target = Math.Max(Global.PCSunscreen.Dpi.Px(c, 60), Math.Min(design, childAvail))
+                ' Design 300 with 220 available gives 220, and with 500 available gives 300. With
+                ' less room than the minimum the control stays at the minimum, but never wider than
+                ' its design, so a control designed narrower than the minimum keeps its design width.
+                Dim target = Math.Min(design, Math.Max(Global.PCSunscreen.Dpi.Px(c, 60), childAvail))
                 ' An auto-sized control sizes itself, so it is left alone.
                 If c.Width <> target AndAlso Not c.AutoSize Then c.Width = target
             End If
