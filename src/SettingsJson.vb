@@ -168,7 +168,7 @@ Public NotInheritable Class SettingsJson
                 Return JsonValue.Create(If(c.A = 255, String.Format("#{0:X2}{1:X2}{2:X2}", c.R, c.G, c.B), "#" & c.ToArgb().ToString("X8", Inv)))
             Case TypeOf v Is Rectangle
                 Dim r As Rectangle = CType(v, Rectangle)
-                Return JsonValue.Create(String.Join(",", New Object() {r.X, r.Y, r.Width, r.Height}))
+                Return JsonValue.Create(String.Format(Inv, "{0},{1},{2},{3}", r.X, r.Y, r.Width, r.Height))
             Case IsList(v.GetType())
                 Dim a As New JsonArray()
 
@@ -232,10 +232,11 @@ Public NotInheritable Class SettingsJson
 
         If targetType Is GetType(String) Then Return s
         If targetType Is GetType(Boolean) Then Return Boolean.Parse(s)
-        ' Parsing through Double accepts "3.0" or "1e3". CInt rounds half to even, so "2.5" gives
-        ' 2, and an out-of-range value throws and the default is kept.
+        ' Parsing through Double (Decimal for Long, which keeps all its digits) accepts "3.0" or
+        ' "1e3". CInt rounds half to even, so "2.5" gives 2, and an out-of-range value throws and
+        ' the default is kept.
         If targetType Is GetType(Integer) Then Return CInt(Double.Parse(s, Inv))
-        If targetType Is GetType(Long) Then Return CLng(Double.Parse(s, Inv))
+        If targetType Is GetType(Long) Then Return CLng(Decimal.Parse(s, Globalization.NumberStyles.Float, Inv))
         If targetType Is GetType(Single) Then Return [Single].Parse(s, Inv)
         If targetType Is GetType(Double) Then Return Double.Parse(s, Inv)
         If targetType Is GetType(Decimal) Then Return [Decimal].Parse(s, Inv)
