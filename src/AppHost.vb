@@ -89,7 +89,9 @@ Public Module AppHost
         Catch
             others = New List(Of Process)
         End Try
-        If Not others.Any(Function(p) Not SameProgramFile(p)) Then Return False
+        Dim replace = others.Any(Function(p) Not SameProgramFile(p))
+        others.ForEach(Sub(p) p.Dispose())
+        If Not replace Then Return False
 
         Try
             Using exitEvent = Threading.EventWaitHandle.OpenExisting(ExitEventName)

@@ -424,7 +424,7 @@ Public Class PublishUpdateDialog
 
         ' Open the output folder. Installed copies only see the update after both files
         ' have been uploaded.
-        Process.Start(New ProcessStartInfo("explorer.exe", String.Format("/select,""{0}""", target)) With {.UseShellExecute = True})
+        Process.Start(New ProcessStartInfo("explorer.exe", String.Format("/select,""{0}""", target)) With {.UseShellExecute = True})?.Dispose()
 
         MessageBox.Show(Me,
             String.Format("Version {0} is ready in{1}{2}{3}{4}Upload {5} and then update.json to{1}{6}", _
