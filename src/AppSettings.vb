@@ -27,14 +27,14 @@ Public NotInheritable Class AppSettings
     ' --- the tint behaviour ---
     Public Property IsOn As Boolean = True
     ''' <summary>When evening starts - minutes after midnight.</summary>
-    Public Property EveningStart As Integer = 1020
+    Public Property EveningStart As Integer = DaylightSchedule.DefaultEvening
     ''' <summary>
     ''' Times are minutes after midnight: 1020 is 17:00, 1320 is 22:00 and 360 is 06:00.
     ''' </summary>
-    Public Property Bedtime As Integer = 1320
-    Public Property WakeTime As Integer = 360
+    Public Property Bedtime As Integer = DaylightSchedule.DefaultBedtime
+    Public Property WakeTime As Integer = DaylightSchedule.DefaultWake
     ''' <summary>How long the morning fade-out takes, in minutes.</summary>
-    Public Property MorningMinutes As Integer = 60
+    Public Property MorningMinutes As Integer = DaylightSchedule.DefaultMorning
     ''' <summary>True = one colour applies to every screen.</summary>
     Public Property SameOnAllScreens As Boolean = True
     ''' <summary>One entry per screen. [0] is the first screen.</summary>

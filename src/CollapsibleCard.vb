@@ -53,7 +53,7 @@ Public Class CollapsibleCard
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         MyBase.OnPaint(e)
         If Fonts.Icon IsNot Nothing Then
-            Dim caret As String = If(_expanded, ChrW(&HE70D), ChrW(&HE76C))
+            Dim caret As String = If(_expanded, Glyphs.ChevronDown, Glyphs.ChevronRight)
             TextRenderer.DrawText(e.Graphics, caret, Fonts.Icon,
                                   New Rectangle(Width - Dpi.Px(Me, 36), 0, Dpi.Px(Me, 24), Dpi.Px(Me, HeaderHeight)),
                                   ThemeManager.Current.Muted,

@@ -21,8 +21,8 @@ Public Class ColoursScreen
     Private ReadOnly _screenButtons As FlowLayoutPanel = Ui.Row(True)
     Private ReadOnly _screenEnabled As New ToggleSwitch()
     Private ReadOnly _positionText As Label = Ui.Label("", True)
-    Private ReadOnly _adjust As ModernButton = ModernButton.Create("screens.adjust", ButtonKind.Secondary, "" & ChrW(&HE7C2))
-    Private ReadOnly _whole As ModernButton = ModernButton.Create("screens.whole", ButtonKind.Ghost, "" & ChrW(&HE777))
+    Private ReadOnly _adjust As ModernButton = ModernButton.Create("screens.adjust", ButtonKind.Secondary, Glyphs.Move)
+    Private ReadOnly _whole As ModernButton = ModernButton.Create("screens.whole", ButtonKind.Ghost, Glyphs.Restore)
     Private ReadOnly _singleNote As Label = Ui.Label("screens.single", True)
 
     Private _editScreen As Integer
@@ -31,7 +31,7 @@ Public Class ColoursScreen
     Public Sub New()
         TitleKey = "colours.title"
         SubtitleKey = "colours.subtitle"
-        AddHandler AddHeaderButton("colours.reset", ButtonKind.Ghost, "" & ChrW(&HE777)).Click, AddressOf ResetClicked
+        AddHandler AddHeaderButton("colours.reset", ButtonKind.Ghost, Glyphs.Restore).Click, AddressOf ResetClicked
 
         ' The two colour cards sit side by side on the first row,
         ' the strip card and the screens card below them.  The
@@ -157,7 +157,7 @@ Public Class ColoursScreen
         body.Controls.Add(swatches)
         body.Controls.Add(Ui.Label("colours.strength", True))
         strength.Minimum = 0
-        strength.Maximum = 70
+        strength.Maximum = AppSettings.MaxStrength
         strength.LargeChange = 5
         strength.ShowValue = True
         strength.ValueFormat = Function(v) String.Format("{0} %", v)
@@ -280,7 +280,7 @@ Public Class ColoursScreen
                 ' The loop variable is copied so that each click handler keeps its own screen
                 ' number.
                 Dim index = i
-                Dim b As ModernButton = ModernButton.Create("", If(index = _editScreen, ButtonKind.Primary, ButtonKind.Secondary), "" & ChrW(&HE7F4))
+                Dim b As ModernButton = ModernButton.Create("", If(index = _editScreen, ButtonKind.Primary, ButtonKind.Secondary), Glyphs.Monitor)
                 ' The label is formatted once here, which is why a language change rebuilds the
                 ' buttons.
                 b.Text = Loc.F("screens.screenN", index + 1)

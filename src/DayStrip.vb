@@ -51,7 +51,7 @@ Public Class DayStrip
         For x = 0 To axis.Width - 1
             ' Each column maps to a fractional minute; at a width of 720, x = 360 is minute 720
             ' (noon). Strength is treated as a percentage.
-            Dim minute = x / axis.Width * 1440, shade = DaylightSchedule.TintAt(minute, s.EveningStart, s.Bedtime, s.WakeTime, s.MorningMinutes, tint)
+            Dim minute = x / axis.Width * DaylightSchedule.MinutesPerDay, shade = DaylightSchedule.TintAt(minute, s.EveningStart, s.Bedtime, s.WakeTime, s.MorningMinutes, tint)
             Dim blended = Draw.Mix(Color.White, shade.Colour, shade.Strength / 100)
             Using pen As New Pen(blended)
                 g.DrawLine(pen, axis.X + x, axis.Y, axis.X + x, axis.Bottom)
@@ -65,7 +65,7 @@ Public Class DayStrip
                                                            ' This uses the same minute-to-x mapping as the
                                                            ' columns, so a tick sits over the column showing
                                                            ' that minute.
-                                                           Dim x = CInt(axis.X + minute / 1440 * axis.Width)
+                                                           Dim x = CInt(axis.X + minute / DaylightSchedule.MinutesPerDay * axis.Width)
                                                            Using pen As New Pen(colour, thick)
                                                                g.DrawLine(pen, x, axis.Y, x, axis.Bottom)
                                                            End Using

@@ -86,7 +86,7 @@ Public Class DaylightDial
     ''' bottom, 06:00 at the left, noon at the top and 18:00 at the right.
     ''' </summary>
     Private Shared Function AngleOf(minute As Double) As Double
-        Return minute / 1440.0 * 2.0 * Math.PI - Math.PI / 2.0
+        Return minute / DaylightSchedule.MinutesPerDay * 2.0 * Math.PI - Math.PI / 2.0
     End Function
 
     Private Function PointAt(minute As Double, radius As Single) As PointF
@@ -98,7 +98,7 @@ Public Class DaylightDial
         ' Inverse of PointAt. Atan2 returns -π to π, so the raw minute runs from -360 to 1080 and
         ' goes through Wrap; the point straight below the centre gives 0.
         Dim a = Math.Atan2(Centre.Y - pt.Y, CDbl(Centre.X - pt.X))
-        Return DaylightSchedule.Wrap(1440.0 * (a + Math.PI / 2.0) / (2.0 * Math.PI))
+        Return DaylightSchedule.Wrap(DaylightSchedule.MinutesPerDay * (a + Math.PI / 2.0) / (2.0 * Math.PI))
     End Function
 
     Private Function DistanceFromCentre(pt As Point) As Double
@@ -281,7 +281,6 @@ Public Class DaylightDial
         ' light where the tint is weak and dark where it is strong, so the
         ' strength reads at a glance. Each segment is sampled slightly after
         ' its start and drawn a little past its end so neighbours overlap.
-        Dim rsat As Integer = Math.Max(1, 70)
         ' The band spans 0.60R to 0.80R and the strength ring 0.52R to 0.57R; the hand stops at
         ' 0.50R, inside the ring.
         Dim brBody As Single = R * 0.60F, brEx As Single = R * 0.80F
@@ -295,7 +294,7 @@ Public Class DaylightDial
             Using br As New SolidBrush(ct.Colour)
                 FillSegment(g, br, brBody, brEx, m0, m1 + 1.5)
             End Using
-            Dim v As Integer = CInt(235 - 200 * Math.Min(1.0, ct.Strength / rsat))
+            Dim v As Integer = CInt(235 - 200 * Math.Min(1.0, ct.Strength / AppSettings.MaxStrength))
             Using br As New SolidBrush(Color.FromArgb(v, v, v))
                 FillSegment(g, br, brInner, brOuter, m0, m1 + 1.5)
             End Using
@@ -343,9 +342,9 @@ Public Class DaylightDial
         End Using
 
         ' The handles, drawn over the band and the hand.
-        DrawMarker(g, Marker.Wake, WakeMark, ChrW(&HE706)) ' MDL2 Brightness
-        DrawMarker(g, Marker.Evening, EveningMark, ChrW(&HE706)) ' MDL2 Brightness
-        DrawMarker(g, Marker.Bedtime, BedMark, ChrW(&HE708)) ' MDL2 QuietHours
+        DrawMarker(g, Marker.Wake, WakeMark, Glyphs.Brightness)
+        DrawMarker(g, Marker.Evening, EveningMark, Glyphs.Brightness)
+        DrawMarker(g, Marker.Bedtime, BedMark, Glyphs.Moon)
 
         ' The centre shows the hovered (or dragged) minute, or else the
         ' current one: a headline, the time, and the tint's colour and

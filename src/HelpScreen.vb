@@ -76,13 +76,13 @@ Public Class HelpScreen
         note.Margin = New Padding(0, 12, 0, 16)
         aboutCol.Controls.Add(note)
 
-        AddLink(aboutCol, "help.checkUpdates", ChrW(&HE72C),
+        AddLink(aboutCol, "help.checkUpdates", Glyphs.Refresh,
                 Sub() AppHost.ShowUpdateWindow(Nothing))
-        AddLink(aboutCol, "help.minerex", ChrW(&HE774),
+        AddLink(aboutCol, "help.minerex", Glyphs.Globe,
                 Sub() AppHost.OpenUrl(MinerexUrl))
-        AddLink(aboutCol, "help.settingsFolder", ChrW(&HE8B7),
+        AddLink(aboutCol, "help.settingsFolder", Glyphs.Folder,
                 Sub() AppHost.OpenUrl(AppSettings.SettingsFolder))
-        AddLink(aboutCol, "help.logs", ChrW(&HE8B7),
+        AddLink(aboutCol, "help.logs", Glyphs.Folder,
                 Sub() AppHost.OpenUrl(Log.Folder))
 
         aboutCard.Controls.Add(aboutCol)

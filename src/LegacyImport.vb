@@ -164,7 +164,7 @@ Public NotInheritable Class LegacyImport
         If radians Is Nothing Then Return Nothing
         ' The Pi/2 offset puts angle 0 at 06:00: (0 + Pi/2) / 2Pi * 1440 = 360. Pi/2 gives 720,
         ' which is noon.
-        Dim minutes = 1440.0R * (radians.Value + Math.PI / 2.0R) / (2.0R * Math.PI)
+        Dim minutes = DaylightSchedule.MinutesPerDay * (radians.Value + Math.PI / 2.0R) / (2.0R * Math.PI)
         ' Rounds to the nearest 5 minutes, ties to even: 362.5 / 5 = 72.5 rounds to 72, giving
         ' 360.
         Return DaylightSchedule.Wrap(CInt(Math.Round(minutes / 5.0R) * 5.0R))

@@ -32,10 +32,10 @@ Public Class MainForm : Inherits Form
         KeyPreview = True
         ThemeManager.SetRole(Me, SurfaceRole.Canvas)
 
-        _nav.AddItem(ScreenSchedule, "nav.schedule", ChrW(&HE121), False)
-        _nav.AddItem(ScreenColours, "nav.colours", ChrW(&HE790), False)
-        _nav.AddItem(ScreenSettings, "nav.settings", ChrW(&HE713), True)
-        _nav.AddItem(ScreenHelp, "nav.help", ChrW(&HE897), True)
+        _nav.AddItem(ScreenSchedule, "nav.schedule", Glyphs.Clock, False)
+        _nav.AddItem(ScreenColours, "nav.colours", Glyphs.Color, False)
+        _nav.AddItem(ScreenSettings, "nav.settings", Glyphs.Settings, True)
+        _nav.AddItem(ScreenHelp, "nav.help", Glyphs.Help, True)
         _nav.Collapsed = AppHost.Settings.NavCollapsed
         AddHandler _nav.ItemClicked, Sub(s, id) ShowScreen(id)
         AddHandler _nav.CollapsedChanged, Sub()

@@ -276,7 +276,7 @@ Public Class NavRail
         Next
 
         If Fonts.Icon IsNot Nothing Then
-            TextRenderer.DrawText(g, If(_collapsed, ChrW(&HE72A), ChrW(&HE72B)), Fonts.Icon, ToggleRect, p.NavMuted,
+            TextRenderer.DrawText(g, If(_collapsed, Glyphs.Forward, Glyphs.Back), Fonts.Icon, ToggleRect, p.NavMuted,
                                   TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
         End If
     End Sub

@@ -146,7 +146,7 @@ Public Class PublishUpdateDialog
         columns.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 50))
 
         Dim leftColumn = Column()
-        Dim readButton = Btn("Read", ButtonKind.Secondary, ChrW(&HE72C))
+        Dim readButton = Btn("Read", ButtonKind.Secondary, Glyphs.Refresh)
         ' Reads the server again, for example after the address has been changed.
         AddHandler readButton.Click, Async Sub() Await ReadServerAsync()
         leftColumn.Controls.Add(FieldRow("Update address (update.json)", txtUrl, readButton))
@@ -170,7 +170,7 @@ Public Class PublishUpdateDialog
             .BackColor = Color.Transparent}
         txtVersion.Width = 140
         txtVersion.Margin = New Padding(0, 0, 8, 0)
-        Dim increaseButton = Btn("Increase", ButtonKind.Secondary, ChrW(&HE710))
+        Dim increaseButton = Btn("Increase", ButtonKind.Secondary, Glyphs.Add)
         increaseButton.Margin = New Padding(0)
         AddHandler increaseButton.Click, Sub() IncreaseVersion()
         _tip.SetToolTip(increaseButton, "Adds 1 to the last number. Installed copies only update to a higher version.")
@@ -200,7 +200,7 @@ Public Class PublishUpdateDialog
         Body.Controls.Add(columns)
         ' Docking starts with the last control added, so the columns end up at the top.
 
-        btnBuild = AddFooterButtonText("Build and publish", ButtonKind.Primary, ChrW(&HE896))
+        btnBuild = AddFooterButtonText("Build and publish", ButtonKind.Primary, Glyphs.Export)
         btnClose = AddFooterButtonText("Close", ButtonKind.Secondary, "")
         btnExisting = AddFooterButtonText("Use an existing installer…", ButtonKind.Ghost, "")
         AddHandler btnBuild.Click, Async Sub() Await BuildAndPublishAsync()

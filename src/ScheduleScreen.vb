@@ -14,12 +14,12 @@ Public Class ScheduleScreen
     Private ReadOnly _phase As New Label() With {.AutoSize = True, .Font = Fonts.Section,
         .BackColor = Color.Transparent, .Margin = New Padding(0, 4, 0, 2)}
     Private ReadOnly _detail As Label = Ui.Label("", True)
-    Private ReadOnly _pause As ModernButton = ModernButton.Create("now.pauseHour", ButtonKind.Secondary, ChrW(&HE769))
-    Private ReadOnly _resume As ModernButton = ModernButton.Create("now.resume", ButtonKind.Primary, ChrW(&HE768))
+    Private ReadOnly _pause As ModernButton = ModernButton.Create("now.pauseHour", ButtonKind.Secondary, Glyphs.Pause)
+    Private ReadOnly _resume As ModernButton = ModernButton.Create("now.resume", ButtonKind.Primary, Glyphs.Play)
     Private ReadOnly _try As New Slider()
     Private ReadOnly _tips As New ToolTip()
     Private ReadOnly _backToNow As ModernButton =
-        ModernButton.Create("now.backToNow", ButtonKind.Ghost, ChrW(&HE72C))
+        ModernButton.Create("now.backToNow", ButtonKind.Ghost, Glyphs.Refresh)
     ''' <summary>
     ''' Refreshes the "Now" card every 20 seconds so the phase, countdown and parked try-out time
     ''' follow the clock. It runs only between OnActivated and OnDeactivated.
@@ -34,7 +34,7 @@ Public Class ScheduleScreen
     Public Sub New()
         TitleKey = "schedule.title"
         SubtitleKey = "schedule.subtitle"
-        Dim reset As ModernButton = AddHeaderButton("schedule.reset", ButtonKind.Ghost, ChrW(&HE777))
+        Dim reset As ModernButton = AddHeaderButton("schedule.reset", ButtonKind.Ghost, Glyphs.Restore)
         AddHandler reset.Click, AddressOf ResetClicked
 
         Dim grid As New TableLayoutPanel() With {
@@ -68,15 +68,15 @@ Public Class ScheduleScreen
         timesTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
         timesTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
         Dim badges As New List(Of Label)
-        badges.Add(AddTimeRow(timesTable, 0, _wake, "times.wake", "times.wakeHint", "times.wakeTip", Color.FromArgb(245, 196, 40), ChrW(&HE706)))
-        badges.Add(AddTimeRow(timesTable, 1, _evening, "times.evening", "times.eveningHint", "times.eveningTip", Color.FromArgb(240, 140, 40), ChrW(&HE706)))
-        badges.Add(AddTimeRow(timesTable, 2, _bedtime, "times.bedtime", "times.bedtimeHint", "times.bedtimeTip", Color.FromArgb(52, 70, 140), ChrW(&HE708)))
+        badges.Add(AddTimeRow(timesTable, 0, _wake, "times.wake", "times.wakeHint", "times.wakeTip", Color.FromArgb(245, 196, 40), Glyphs.Brightness))
+        badges.Add(AddTimeRow(timesTable, 1, _evening, "times.evening", "times.eveningHint", "times.eveningTip", Color.FromArgb(240, 140, 40), Glyphs.Brightness))
+        badges.Add(AddTimeRow(timesTable, 2, _bedtime, "times.bedtime", "times.bedtimeHint", "times.bedtimeTip", Color.FromArgb(52, 70, 140), Glyphs.Moon))
         _morning.Width = 160
         ' Item order must match MorningChoices, because the combo's SelectedIndex is used directly
         ' as an index into that array here and in SyncTimes.
         Loc.BindItems(_morning, DaylightSchedule.MorningChoices.Select(Function(m) "morning." & m.ToString()).ToArray())
         badges.Add(AddTimeRow(timesTable, 3, _morning, "times.morning", "times.morningHint",
-            "times.morningTip", Color.FromArgb(150, 190, 240), ChrW(&HE706)))
+            "times.morningTip", Color.FromArgb(150, 190, 240), Glyphs.Brightness))
         Fit.TableColumn(timesTable, 1, badges.ToArray())
         _rulesNote.Dock = DockStyle.Top : _rulesNote.Margin = New Padding(0)
         _rulesNote.Padding = New Padding(0, 6, 0, 0)

@@ -4,9 +4,9 @@ Imports System.Drawing
 
 Public Class ScreenTint
     Public Property DayColour() As Color = ColourMath.DefaultDayColour
-    Public Property DayStrength() As Integer = 6
+    Public Property DayStrength() As Integer = ColourMath.DefaultDayStrength
     Public Property NightColour() As Color = ColourMath.DefaultNightColour
-    Public Property NightStrength() As Integer = 20
+    Public Property NightStrength() As Integer = ColourMath.DefaultNightStrength
     Public Property Enabled() As Boolean = True
     Public Property Bounds() As Rectangle = Rectangle.Empty
 
@@ -31,8 +31,8 @@ Public Class ScreenTint
 
     Friend Sub Clamp()
         ' Strengths are held to 0..70.
-        DayStrength = Math.Max(0, Math.Min(70, DayStrength))
-        NightStrength = Math.Max(0, Math.Min(70, NightStrength))
+        DayStrength = Math.Max(0, Math.Min(AppSettings.MaxStrength, DayStrength))
+        NightStrength = Math.Max(0, Math.Min(AppSettings.MaxStrength, NightStrength))
         If DayColour.IsEmpty Then DayColour = ColourMath.DefaultDayColour
         If NightColour.IsEmpty Then NightColour = ColourMath.DefaultNightColour
         ' Alpha is forced to 255, so any stored transparency is dropped.

@@ -185,11 +185,10 @@ Public NotInheritable Class SunscreenController
     End Sub
 
     Public Sub ResetToDefaults()
-        ' Minutes of the day: 1020 is 17:00, 1320 is 22:00 and 360 is 06:00.
-        S.EveningStart = 1020
-        S.Bedtime = 1320
-        S.WakeTime = 360
-        S.MorningMinutes = 60
+        S.EveningStart = DaylightSchedule.DefaultEvening
+        S.Bedtime = DaylightSchedule.DefaultBedtime
+        S.WakeTime = DaylightSchedule.DefaultWake
+        S.MorningMinutes = DaylightSchedule.DefaultMorning
         S.SameOnAllScreens = True
         For Each t In S.Screens
             t.ResetColours()

@@ -187,7 +187,7 @@ Public Class SwatchPalette
                 End Using
             End If
             If matched AndAlso Fonts.Icon IsNot Nothing Then _
-                TextRenderer.DrawText(g, ChrW(&HE73E), Fonts.Icon, rc, ColourMath.TextOn(c),
+                TextRenderer.DrawText(g, Glyphs.Accept, Fonts.Icon, rc, ColourMath.TextOn(c),
                                       TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPadding)
         Next
         ' The "+" cell shows the selection only when it matches no swatch. In that case it is
@@ -201,7 +201,7 @@ Public Class SwatchPalette
             g.DrawEllipse(np, rn)
         End Using
         If Fonts.Icon IsNot Nothing Then _
-            TextRenderer.DrawText(g, If(hasSelected, ChrW(&HE70F), ChrW(&HE710)), Fonts.Icon, rn,
+            TextRenderer.DrawText(g, If(hasSelected, Glyphs.Edit, Glyphs.Add), Fonts.Icon, rn,
                                   If(hasSelected, ColourMath.TextOn(_selected), t.Muted),
                                   TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPadding)
     End Sub

@@ -10,7 +10,7 @@ Public Class TileButton
 
     Private _hover, _pressed As Boolean
     Private _description As String = ""
-    Public Property Glyph As String = ChrW(&HE7B3)
+    Public Property Glyph As String = Glyphs.Eye
     ''' <summary>
     ''' Color.Empty means the palette's Primary is used as the accent.
     ''' </summary>

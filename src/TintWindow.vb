@@ -23,8 +23,8 @@ Friend Class TintWindow
 
     Private ReadOnly _panel As New Card()
     Private ReadOnly _instructions As New Label()
-    Private ReadOnly _done As ModernButton = ModernButton.Create("adjust.done", ButtonKind.Primary, ChrW(&HE73E))
-    Private ReadOnly _fill As ModernButton = ModernButton.Create("adjust.wholeScreen", ButtonKind.Secondary, ChrW(&HE777))
+    Private ReadOnly _done As ModernButton = ModernButton.Create("adjust.done", ButtonKind.Primary, Glyphs.Accept)
+    Private ReadOnly _fill As ModernButton = ModernButton.Create("adjust.wholeScreen", ButtonKind.Secondary, Glyphs.Restore)
     Private ReadOnly _cancel As ModernButton = ModernButton.Create("common.cancel", ButtonKind.Secondary, "")
 
     Public Sub New(screenIndex As Integer)

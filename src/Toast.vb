@@ -85,16 +85,16 @@ Public NotInheritable Class Toast
         Select Case _kind
             Case ToastKind.Success
                 strip = p.Success
-                iconGlyph = ChrW(&HE73E)
+                iconGlyph = Glyphs.Accept
             Case ToastKind.Warning
                 strip = p.Warning
-                iconGlyph = ChrW(&HE7BA)
+                iconGlyph = Glyphs.Warning
             Case ToastKind.Error
                 strip = p.Danger
-                iconGlyph = ChrW(&HE7BA)
+                iconGlyph = Glyphs.Warning
             Case Else
                 strip = p.Primary
-                iconGlyph = ChrW(&HE946)
+                iconGlyph = Glyphs.Info
         End Select
 
         g.Clear(p.Surface)

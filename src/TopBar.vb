@@ -44,7 +44,7 @@ Public Class TopBar
             .BackColor = Color.Transparent}
 
         _hide.Kind = ButtonKind.Secondary
-        _hide.IconGlyph = ChrW(&HE70D)
+        _hide.IconGlyph = Glyphs.ChevronDown
         _hide.AutoSize = True
         _hide.Height = 30
         _hide.Margin = New Padding(0, 0, 8, 0)
@@ -53,7 +53,7 @@ Public Class TopBar
         AddHandler _hide.Click, Sub() RaiseEvent HideClicked(Me, EventArgs.Empty)
 
         _theme.Kind = ButtonKind.Ghost
-        _theme.IconGlyph = ChrW(&HE706)
+        _theme.IconGlyph = Glyphs.Brightness
         _theme.IconOnly = True
         _theme.Size = New Size(34, 30)
         _theme.Margin = New Padding(6, 0, 4, 0)

@@ -77,7 +77,7 @@ Public Class UpdateDialog
 
         Body.Controls.Add(rowsTable)
 
-        btnInstall = AddFooterButton("update.install", ButtonKind.Primary, ChrW(&HE896))
+        btnInstall = AddFooterButton("update.install", ButtonKind.Primary, Glyphs.Export)
         btnClose = AddFooterButton("update.later", ButtonKind.Secondary, "")
         btnSkip = AddFooterButton("update.skip", ButtonKind.Ghost, "")
         AddHandler btnInstall.Click, Async Sub()
