@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports System.Drawing
 
 ''' <summary>
-''' 帮助与关于页：使用说明、热键、程序信息
+''' The help and about screen: how to use the program, its hotkeys and program information.
 ''' </summary>
 Public Class HelpScreen
     Inherits ScreenBase
@@ -25,7 +25,7 @@ Public Class HelpScreen
         grid.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 45))
         grid.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
 
-        ' 使用说明
+        ' How to use
         Dim howCard As New Card With {.Dock = DockStyle.Fill}
         ' Scroll bars appear only when the column grows past the card, for example with long
         ' translated text.
@@ -39,13 +39,12 @@ Public Class HelpScreen
             l.Margin = New Padding(0, 0, 0, 10)
             howCol.Controls.Add(l)
         Next
-        Dim hk = Ui.Label("help.hotkeys", True)
-        howCol.Controls.Add(hk)
+        howCol.Controls.Add(Ui.Label("help.hotkeys", True))
         howCard.Controls.Add(howCol)
         Fit.Column(howCard, howCol, 0)
         grid.Controls.Add(howCard, 0, 0)
 
-        ' 关于
+        ' About
         Dim aboutCard As New Card With {.Dock = DockStyle.Fill}
         aboutCard.AutoScroll = True
         aboutCard.SetTitle("help.about")

@@ -1,12 +1,12 @@
 Imports System.Threading
 
-''' <summary>Update-Dialog: zeigt Versionshinweise, lädt die neue Version mit Fortschritt
-''' herunter und startet nach Bestätigung die Installation.</summary>
+''' <summary>The update dialog: shows the release notes, downloads the new version with
+''' progress and, once confirmed, starts the installation.</summary>
 Public Class UpdateDialog
     Inherits DialogBase
 
-    ''' <summary>Vorab ermittelter Update-Stand oder Nothing (dann wird beim Anzeigen
-    ''' selbst geprüft).</summary>
+    ''' <summary>Update information found beforehand, or Nothing (the dialog then checks by
+    ''' itself when shown).</summary>
     Private _info As UpdateInfo
 
     Private ReadOnly lblVersions As New Windows.Forms.Label()
@@ -97,7 +97,7 @@ Public Class UpdateDialog
         Loc.OnChange(Me, AddressOf ShowInfo)
     End Sub
 
-    ''' <summary>Zeigt entweder den aktuellen Stand oder den gefundenen Updatestand.</summary>
+    ''' <summary>Shows either that the program is up to date or the update that was found.</summary>
     Private Sub ShowInfo()
         ' Does nothing while checking or downloading. Otherwise a refresh would overwrite the
         ' status and the Cancel caption and show the buttons again.
@@ -147,8 +147,8 @@ Public Class UpdateDialog
         MyBase.OnFormClosing(e)
     End Sub
 
-    ''' <summary>Prüft beim Anzeigen selbst auf Updates, falls noch kein Stand
-    ''' übergeben wurde.</summary>
+    ''' <summary>Checks for updates when shown, if no update information was handed
+    ''' in.</summary>
     Protected Overrides Async Sub OnShown(e As EventArgs)
         MyBase.OnShown(e)
         If _info Is Nothing Then Await CheckNowAsync()
@@ -181,8 +181,8 @@ Public Class UpdateDialog
         End If
     End Function
 
-    ''' <summary>Lädt die gefundene Version herunter und übergibt die Installation nach
-    ''' Bestätigung dem Installer - anschließend wird die App beendet.</summary>
+    ''' <summary>Downloads the version found and, once confirmed, hands the installation to
+    ''' the installer; the app then exits.</summary>
     Private Async Function InstallAsync() As Task
         ' The handler is an Async Sub, so a second click during a download would start a
         ' second run without this guard.
