@@ -8,17 +8,7 @@ Public Class DayStrip
     Inherits Control
     Implements IThemed
 
-    Private _ScreenIndex As Integer
-
     Public Property ScreenIndex As Integer
-        Set(value As Integer)
-            _ScreenIndex = value
-        End Set
-
-        Get
-            Return _ScreenIndex
-        End Get
-    End Property
 
     Public Sub New()
         SetStyle(ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint Or
@@ -79,14 +69,14 @@ Public Class DayStrip
 
         Using f As New Font("Segoe UI", 8)
             For h = 0 To 24 Step 3
-                Dim minute = CInt(axis.X + h / 24 * axis.Width)
+                Dim centreX = CInt(axis.X + h / 24 * axis.Width)
                 ' At h = 24 the label is "00", marking midnight at the right edge.
                 Dim text = $"{h Mod 24:00}"
                 Dim sz = TextRenderer.MeasureText(text, f)
                 ' The labels are clamped inside the control, so the "00" labels at both ends are
                 ' not cut off by centring on the edge.
-                Dim pt = Math.Max(0, Math.Min(Width - sz.Width, minute - sz.Width \ 2))
-                TextRenderer.DrawText(g, text, f, New Point(pt, CInt(axis.Bottom + 2)), p.Muted)
+                Dim labelX = Math.Max(0, Math.Min(Width - sz.Width, centreX - sz.Width \ 2))
+                TextRenderer.DrawText(g, text, f, New Point(labelX, axis.Bottom + 2), p.Muted)
             Next
         End Using
     End Sub

@@ -69,7 +69,7 @@ Public NotInheritable Class DaylightSchedule
         Dim eveningLen = Arc(evening, bedtime)
         Dim nightLen = Arc(bedtime, wake)
         ' The ramp is kept between zero and the whole night.
-        Dim ramp = Math.Max(0, Math.Min(CDbl(morning), nightLen))
+        Dim ramp = Math.Max(0, Math.Min(morning, nightLen))
         Dim plateau = nightLen - ramp
         Dim fromEvening = Arc(evening, minute)
         Dim fromBedtime = Arc(bedtime, minute)

@@ -38,13 +38,13 @@ Public NotInheritable Class Fit
                                           ' For example, a 600-pixel client width, the column at
                                           ' 12, right padding 12, a 17-pixel scrollbar and a
                                           ' 6-pixel margin leave 600 - 12 - 12 - 17 - 6 = 553.
-                                          Dim full As Integer = card.ClientSize.Width - column.Left - card.Padding.Right - sb - Global.PCSunscreen.Dpi.Px(card, 4)
+                                          Dim full As Integer = card.ClientSize.Width - column.Left - card.Padding.Right - sb - Dpi.Px(card, 4)
                                           ' A cap is a design measure, so convert it.
-                                          If maxWidth > 0 Then full = Math.Min(full, Global.PCSunscreen.Dpi.Px(card, maxWidth))
+                                          If maxWidth > 0 Then full = Math.Min(full, Dpi.Px(card, maxWidth))
                                           ' Only on a scaled display, and only when there is room
                                           ' enough to be worth fitting: at 96 DPI the column is left
                                           ' exactly as designed.
-                                          If Global.PCSunscreen.Dpi.IsScaled(card) AndAlso full >= Global.PCSunscreen.Dpi.Px(card, 80) Then FitChildren(column, full)
+                                          If Dpi.IsScaled(card) AndAlso full >= Dpi.Px(card, 80) Then FitChildren(column, full)
                                       End Sub
         ' Fit again whenever the card is resized or lays itself out.
         AddHandler card.Resize, Sub() reflow()
@@ -91,7 +91,7 @@ Public NotInheritable Class Fit
                 ' Design 300 with 220 available gives 220, and with 500 available gives 300. With
                 ' less room than the minimum the control stays at the minimum, but never wider than
                 ' its design, so a control designed narrower than the minimum keeps its design width.
-                Dim target = Math.Min(design, Math.Max(Global.PCSunscreen.Dpi.Px(c, 60), childAvail))
+                Dim target = Math.Min(design, Math.Max(Dpi.Px(c, 60), childAvail))
                 ' An auto-sized control sizes itself, so it is left alone.
                 If c.Width <> target AndAlso Not c.AutoSize Then c.Width = target
             End If
@@ -108,7 +108,7 @@ Public NotInheritable Class Fit
     Public Shared Sub TableColumn(table As TableLayoutPanel, columnIndex As Integer, ParamArray labels As Label())
         Dim reflow As System.Action = Sub()
                                           ' At 96 DPI the table is left exactly as designed.
-                                          If Not Global.PCSunscreen.Dpi.IsScaled(table) Then Return
+                                          If Not Dpi.IsScaled(table) Then Return
                                           Dim widths = table.GetColumnWidths()
                                           If columnIndex >= widths.Length Then Return
                                           For Each lbl In labels
@@ -122,10 +122,10 @@ Public NotInheritable Class Fit
                                               ' margin, an inner panel with 8 padding and 6
                                               ' margin, and a 6-pixel allowance leave 300 - 6 - 14
                                               ' - 6 = 274.
-                                              Dim usable = widths(columnIndex) - lbl.Margin.Horizontal - indent - Global.PCSunscreen.Dpi.Px(table, 4)
+                                              Dim usable = widths(columnIndex) - lbl.Margin.Horizontal - indent - Dpi.Px(table, 4)
                                               ' At or below the floor the previous MaximumSize
                                               ' stays in place.
-                                              If usable > Global.PCSunscreen.Dpi.Px(table, 40) Then lbl.MaximumSize = New Size(usable, 0)
+                                              If usable > Dpi.Px(table, 40) Then lbl.MaximumSize = New Size(usable, 0)
                                           Next
                                       End Sub
         ' Fit again whenever the table is resized or lays itself out.

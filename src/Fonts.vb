@@ -25,10 +25,9 @@ Public NotInheritable Class Fonts
             ' The order sets preference: Segoe Fluent Icons first, with Segoe MDL2 Assets as the
             ' fallback.
             For Each family As String In New String() {"Segoe Fluent Icons", "Segoe MDL2 Assets"}
-                Dim fontName As String = family
                 ' Exact, case-sensitive comparison against the installed family names.
-                If collection.Families.Any(Function(f) f.Name = fontName) Then
-                    Return New Font(fontName, size)
+                If collection.Families.Any(Function(f) f.Name = family) Then
+                    Return New Font(family, size)
                 End If
             Next
         End Using

@@ -6,12 +6,7 @@ Public Class TextField
     Inherits Panel
     Implements IThemed
 
-    Private ReadOnly _Box As New TextBox
-    Public ReadOnly Property Box As TextBox
-        Get
-            Return _Box
-        End Get
-    End Property
+    Public ReadOnly Property Box As New TextBox
 
     Public Sub New(Optional multiline As Boolean = False)
         SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)

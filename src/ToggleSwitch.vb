@@ -134,8 +134,7 @@ Public Class ToggleSwitch
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         Dim p = ThemeManager.Current
         Dim g = e.Graphics
-        Dim parentBack = Draw.ParentBack(Me)
-        g.Clear(parentBack)
+        g.Clear(Draw.ParentBack(Me))
         g.SmoothingMode = SmoothingMode.AntiAlias
 
         Dim trackH = Dpi.Px(Me, 20), trackW = Dpi.Px(Me, 38)
@@ -146,8 +145,8 @@ Public Class ToggleSwitch
         Dim offColor = If(p.IsDark, Color.FromArgb(80, 86, 94), Draw.Mix(p.Border, p.Muted, 0.35))
         Dim onColor = If(_hover, p.PrimaryHover, p.Primary)
         Dim trackColor = If(Enabled, Draw.Mix(offColor, onColor, _anim), p.Disabled)
-        Using tb = Draw.RoundedRect(track, trackH / 2.0F), br As New SolidBrush(trackColor)
-            g.FillPath(br, tb)
+        Using trackPath = Draw.RoundedRect(track, trackH / 2.0F), br As New SolidBrush(trackColor)
+            g.FillPath(br, trackPath)
         End Using
 
         ' The knob is the track height minus 6 logical px, leaving 3 px around it. At 96 DPI the

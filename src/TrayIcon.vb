@@ -64,10 +64,9 @@ Public NotInheritable Class TrayIcon
 
         Dim showing = sunscreen.IsShowing
         Dim tintNow = sunscreen.TintNow(0)
-        Dim c = tintNow.Colour
         ' Don't keep redrawing the icon image if nothing has changed - showing and colours pretty much
         ' define everything
-        Dim key = $"{showing}|{c.ToArgb()}"
+        Dim key = $"{showing}|{tintNow.Colour.ToArgb()}"
         If key = _lastKey Then Return
         _lastKey = key
 
@@ -150,11 +149,11 @@ Public NotInheritable Class TrayIcon
         Dim status As New ToolStripMenuItem(sunscreen.StatusText()) With {.Enabled = False}
         _menu.Items.Add(status)
         ' The shortcut is shown as a hint only; nothing here registers it.
-        Dim [when] As New ToolStripMenuItem($"{Loc.T("tray.on")}   (Ctrl+Alt+S)") With {.Checked = sunscreen.IsOn}
+        Dim onToggle As New ToolStripMenuItem($"{Loc.T("tray.on")}   (Ctrl+Alt+S)") With {.Checked = sunscreen.IsOn}
         ' Toggling goes through Change, which saves settings. Pause and resume items don't.
-        AddHandler [when].Click, Sub() Change(
+        AddHandler onToggle.Click, Sub() Change(
             Sub() sunscreen.SetOn(Not sunscreen.IsOn))
-        _menu.Items.Add([when])
+        _menu.Items.Add(onToggle)
 
         ' Pause and resume are offered only while on. When paused, a single Resume replaces
         ' the pause durations.
@@ -208,9 +207,7 @@ Public NotInheritable Class TrayIcon
         ' to itself only, and a submenu's dropdown is a separate tool-strip window.
         For Each item As ToolStripMenuItem In _menu.Items.OfType(Of ToolStripMenuItem)()
             If item.HasDropDownItems Then
-                ' A submenu's DropDown is a ToolStripDropDown, which derives from ToolStrip,
-                ' so this cast succeeds.
-                TryCast(item.DropDown, ToolStrip).Renderer = New ThemedToolStripRenderer()
+                item.DropDown.Renderer = New ThemedToolStripRenderer()
             End If
         Next
     End Sub
