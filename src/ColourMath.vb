@@ -49,8 +49,8 @@ Public NotInheritable Class ColourMath
     ''' &amp;H40, G = &amp;H80 and B = &amp;HFF.
     ''' </summary>
     Public Shared Function FromVb(value As Long) As Drawing.Color
-        Dim argb = CInt(value And &HFFFFFFL)
-        Return Drawing.Color.FromArgb(argb And &HFF, (argb >> 8) And &HFF, (argb >> 16) And &HFF)
+        Dim bgr = CInt(value And &HFFFFFFL)
+        Return Drawing.Color.FromArgb(bgr And &HFF, (bgr >> 8) And &HFF, (bgr >> 16) And &HFF)
     End Function
 
     Public Shared Function ToHex(c As Drawing.Color) As String

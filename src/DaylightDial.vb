@@ -12,7 +12,7 @@ Public Class DaylightDial
     Inherits Control
     Implements IThemed
 
-    ' ---- Minutes 0..1439, measured clockwise with midnight at the top. ----
+    ' ---- Minutes 0..1439, measured clockwise with midnight at the bottom. ----
     Private _drag As Marker = Marker.None
     ''' <summary>
     ''' The handle under the pointer while nothing is dragged; it is drawn enlarged.
@@ -181,11 +181,11 @@ Public Class DaylightDial
         Dim d = DistanceFromCentre(e.Location)
         ' Hovering the band (outside the centre readout, inside the dial's
         ' edge) reads the minute under the pointer; anywhere else clears it.
-        Dim hover As Double = If(d > R * 0.42 AndAlso d <= R + 2, MinuteAt(e.Location), -1)
+        Dim hoverMinute As Double = If(d > R * 0.42 AndAlso d <= R + 2, MinuteAt(e.Location), -1)
         ' Moves of under half a minute skip the repaint; a change to or from -1 always passes.
-        If hit <> _hover OrElse Math.Abs(hover - _hoverMinute) > 0.5 Then
+        If hit <> _hover OrElse Math.Abs(hoverMinute - _hoverMinute) > 0.5 Then
             _hover = hit
-            _hoverMinute = hover
+            _hoverMinute = hoverMinute
             Cursor = If(hit <> Marker.None, Cursors.Hand, Cursors.Default)
             Invalidate()
         End If
@@ -283,8 +283,8 @@ Public Class DaylightDial
         ' its start and drawn a little past its end so neighbours overlap.
         ' The band spans 0.60R to 0.80R and the strength ring 0.52R to 0.57R; the hand stops at
         ' 0.50R, inside the ring.
-        Dim brBody As Single = R * 0.60F, brEx As Single = R * 0.80F
-        Dim brInner As Single = R * 0.52F, brOuter As Single = R * 0.57F
+        Dim bandInner As Single = R * 0.60F, bandOuter As Single = R * 0.80F
+        Dim ringInner As Single = R * 0.52F, ringOuter As Single = R * 0.57F
         ' 360 segments of 4 minutes. Segment 0 is sampled at minute 2 and drawn from 0 to 5.5, so
         ' it overlaps the next by 1.5; the last runs from 1436 to 1441.5, over the start of
         ' segment 0.
@@ -292,18 +292,18 @@ Public Class DaylightDial
             Dim m0 As Double = seg * 4.0, m1 As Double = (seg + 1) * 4.0
             Dim ct = DaylightSchedule.TintAt(m0 + 2.0, S.EveningStart, S.Bedtime, S.WakeTime, S.MorningMinutes, tint)
             Using br As New SolidBrush(ct.Colour)
-                FillSegment(g, br, brBody, brEx, m0, m1 + 1.5)
+                FillSegment(g, br, bandInner, bandOuter, m0, m1 + 1.5)
             End Using
             Dim v As Integer = CInt(235 - 200 * Math.Min(1.0, ct.Strength / AppSettings.MaxStrength))
             Using br As New SolidBrush(Color.FromArgb(v, v, v))
-                FillSegment(g, br, brInner, brOuter, m0, m1 + 1.5)
+                FillSegment(g, br, ringInner, ringOuter, m0, m1 + 1.5)
             End Using
         Next
 
         ' Faint circles along the band's inner and outer edges.
         Using cc As New Pen(Color.FromArgb(60, p.Ink))
-            g.DrawEllipse(cc, c.X - brEx, c.Y - brEx, brEx * 2, brEx * 2)
-            g.DrawEllipse(cc, c.X - brBody, c.Y - brBody, brBody * 2, brBody * 2)
+            g.DrawEllipse(cc, c.X - bandOuter, c.Y - bandOuter, bandOuter * 2, bandOuter * 2)
+            g.DrawEllipse(cc, c.X - bandInner, c.Y - bandInner, bandInner * 2, bandInner * 2)
         End Using
 
         ' A tick for each hour, a stronger one every 6h, plus hour labels
@@ -329,16 +329,16 @@ Public Class DaylightDial
 
         ' The shown minute (the clock, or the try-out time while it is previewed): a hand from the
         ' centre with a dot at each end.
-        Dim showNow As Double = AppHost.Sunscreen.ShownMinute
+        Dim shownMinute As Double = AppHost.Sunscreen.ShownMinute
         Using handPen As New Pen(p.Ink, CSng(Dpi.Px(Me, 2))) With {
             .EndCap = LineCap.Round, .StartCap = LineCap.Round}
-            g.DrawLine(handPen, c, PointAt(showNow, R * 0.5F))
+            g.DrawLine(handPen, c, PointAt(shownMinute, R * 0.5F))
         End Using
-        Dim hinge As PointF = PointAt(showNow, R * 0.5F)
-        Dim glowR As Integer = Dpi.Px(Me, 4)
+        Dim handTip As PointF = PointAt(shownMinute, R * 0.5F)
+        Dim dotRadius As Integer = Dpi.Px(Me, 4)
         Using dot As New SolidBrush(p.Ink)
-            g.FillEllipse(dot, hinge.X - glowR, hinge.Y - glowR, glowR * 2, glowR * 2)
-            g.FillEllipse(dot, c.X - glowR, c.Y - glowR, glowR * 2, glowR * 2)
+            g.FillEllipse(dot, handTip.X - dotRadius, handTip.Y - dotRadius, dotRadius * 2, dotRadius * 2)
+            g.FillEllipse(dot, c.X - dotRadius, c.Y - dotRadius, dotRadius * 2, dotRadius * 2)
         End Using
 
         ' The handles, drawn over the band and the hand.
@@ -349,7 +349,7 @@ Public Class DaylightDial
         ' The centre shows the hovered (or dragged) minute, or else the
         ' current one: a headline, the time, and the tint's colour and
         ' percentage.
-        Dim focus = If(_hoverMinute >= 0, _hoverMinute, showNow)
+        Dim focus = If(_hoverMinute >= 0, _hoverMinute, shownMinute)
         Dim current = DaylightSchedule.TintAt(focus, S.EveningStart, S.Bedtime, S.WakeTime, S.MorningMinutes, tint)
         Dim phase = DaylightSchedule.PhaseAt(focus, S.EveningStart, S.Bedtime, S.WakeTime, S.MorningMinutes).Phase
         ' The headline names the dragged handle, the hovered or tried-out
@@ -363,30 +363,30 @@ Public Class DaylightDial
             headline = Loc.T("dial.now")
         End If
         Dim box = New Rectangle(CInt(c.X - R * 0.45F), CInt(c.Y - R * 0.36F), CInt(R * 0.9F), CInt(R * 0.72F))
-        Using bigPhase As New Font("Segoe UI Light", 22), smallPhase As New Font("Segoe UI", 8.75F)
+        Using timeFont As New Font("Segoe UI Light", 22), smallFont As New Font("Segoe UI", 8.75F)
             ' The time is centred on the dial; the headline sits above it in a
             ' small, muted face, and the colour swatch and percent share one
             ' line below it.
             Dim timeText As String = DaylightSchedule.FormatTime(CInt(Math.Floor(focus)))
-            Dim bigH As Integer = TextRenderer.MeasureText(timeText, bigPhase).Height
+            Dim bigH As Integer = TextRenderer.MeasureText(timeText, timeFont).Height
             ' The headline's 18-unit box ends where the time's box begins, and its text is
             ' bottom-aligned against it.
-            TextRenderer.DrawText(g, headline, smallPhase, New Rectangle(box.X, CInt(c.Y - bigH / 2 - Dpi.Px(Me, 18)), box.Width, Dpi.Px(Me, 18)),
+            TextRenderer.DrawText(g, headline, smallFont, New Rectangle(box.X, CInt(c.Y - bigH / 2 - Dpi.Px(Me, 18)), box.Width, Dpi.Px(Me, 18)),
                                   p.Muted, TextFormatFlags.HorizontalCenter Or TextFormatFlags.Bottom Or TextFormatFlags.EndEllipsis)
-            TextRenderer.DrawText(g, timeText, bigPhase, New Rectangle(box.X, CInt(c.Y - bigH / 2), box.Width, bigH), p.Ink, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
-            Dim gap As Integer = Dpi.Px(Me, 12)
+            TextRenderer.DrawText(g, timeText, timeFont, New Rectangle(box.X, CInt(c.Y - bigH / 2), box.Width, bigH), p.Ink, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
+            Dim swatchSize As Integer = Dpi.Px(Me, 12)
             Dim pct = $"{current.Percent} %"
-            Dim pctW As Integer = TextRenderer.MeasureText(pct, smallPhase).Width
+            Dim pctW As Integer = TextRenderer.MeasureText(pct, smallFont).Width
             ' Swatch, 6-unit gap and percent are centred as one line: at 96 DPI with a 30-pixel
             ' percent, 12 + 6 + 30 = 48, so it starts 24 pixels left of centre.
-            Dim lineW = gap + Dpi.Px(Me, 6) + pctW
+            Dim lineW = swatchSize + Dpi.Px(Me, 6) + pctW
             Dim lineX As Integer = CInt(c.X - lineW / 2)
             Dim lineY As Integer = CInt(c.Y + bigH / 2 + Dpi.Px(Me, 4))
             Using sw As New SolidBrush(current.Colour), swRim As New Pen(Draw.Mix(current.Colour, Color.Black, 0.3))
-                g.FillEllipse(sw, lineX, lineY + 2, gap, gap)
-                g.DrawEllipse(swRim, lineX, lineY + 2, gap, gap)
+                g.FillEllipse(sw, lineX, lineY + 2, swatchSize, swatchSize)
+                g.DrawEllipse(swRim, lineX, lineY + 2, swatchSize, swatchSize)
             End Using
-            TextRenderer.DrawText(g, pct, smallPhase, New Point(lineX + gap + Dpi.Px(Me, 6), lineY), p.Ink)
+            TextRenderer.DrawText(g, pct, smallFont, New Point(lineX + swatchSize + Dpi.Px(Me, 6), lineY), p.Ink)
         End Using
     End Sub
 

@@ -104,11 +104,11 @@ Public NotInheritable Class LegacyImport
         ' The schedule is taken only when a bedtime exists. A missing evening or wake angle keeps
         ' the default.
         If sleep IsNot Nothing Then
-            Dim sleepStart As Integer = If(evening, settings.EveningStart)
+            Dim eveningStart As Integer = If(evening, settings.EveningStart)
             Dim bed As Integer = sleep.Value
             Dim wakeStart As Integer = If(wake, settings.WakeTime)
-            DaylightSchedule.Normalise(sleepStart, bed, wakeStart)
-            settings.EveningStart = sleepStart
+            DaylightSchedule.Normalise(eveningStart, bed, wakeStart)
+            settings.EveningStart = eveningStart
             settings.Bedtime = bed
             settings.WakeTime = wakeStart
         End If

@@ -68,8 +68,8 @@ Public Class MainForm : Inherits Form
     Public Function ShowScreen(id As String) As Boolean
         ' Choosing the screen that is already shown succeeds without deactivating it.
         If id = _currentId Then Return True
-        Dim next_ = GetOrCreate(id)
-        If next_ Is Nothing Then Return False
+        Dim target = GetOrCreate(id)
+        If target Is Nothing Then Return False
         ' The leave check runs only once the target exists; a refusal leaves the current screen
         ' untouched.
         If _current IsNot Nothing AndAlso Not _current.CanLeave() Then Return False
@@ -79,13 +79,13 @@ Public Class MainForm : Inherits Form
             _current.Visible = False
             _current.OnDeactivated()
         End If
-        _current = next_
+        _current = target
         _currentId = id
-        next_.Visible = True
-        next_.BringToFront()
+        target.Visible = True
+        target.BringToFront()
         _host.ResumeLayout(True)
         _nav.SelectedId = id
-        next_.OnActivated()
+        target.OnActivated()
         ' Only schedule and colours are remembered, so the window never reopens on settings or
         ' help.
         If id = ScreenSchedule OrElse id = ScreenColours Then

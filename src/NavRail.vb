@@ -229,7 +229,7 @@ Public Class NavRail
             ' The selected item is always filled, even when disabled. Hover fills only enabled
             ' items.
             If sel OrElse (i Is _hover AndAlso i.Enabled) Then
-                Using path = Draw.RoundedRect(New RectangleF(r.X, r.Y, r.Width, r.Height), Dpi.Px(Me, 8))
+                Using path = Draw.RoundedRect(r, Dpi.Px(Me, 8))
                     Using b = New SolidBrush(If(sel, p.NavSelected, Color.FromArgb(28, p.NavFore)))
                         g.FillPath(b, path)
                     End Using
@@ -261,15 +261,15 @@ Public Class NavRail
                 ' treated as no badge.
                 If i.Badge <> "" Then
                     Dim sz = TextRenderer.MeasureText(i.Badge, Fonts.SmallStrong)
-                    Dim br = New Rectangle(r.Right - sz.Width - Dpi.Px(Me, 14),
+                    Dim badgeRect = New Rectangle(r.Right - sz.Width - Dpi.Px(Me, 14),
                                            r.Y + (r.Height - Dpi.Px(Me, 20)) \ 2,
                                            sz.Width + 8, Dpi.Px(Me, 20))
-                    Using path = Draw.RoundedRect(br, br.Height / 2.0F)
+                    Using path = Draw.RoundedRect(badgeRect, badgeRect.Height / 2.0F)
                         Using b = New SolidBrush(Color.FromArgb(50, p.NavFore))
                             g.FillPath(b, path)
                         End Using
                     End Using
-                    TextRenderer.DrawText(g, i.Badge, Fonts.SmallStrong, br, p.NavFore,
+                    TextRenderer.DrawText(g, i.Badge, Fonts.SmallStrong, badgeRect, p.NavFore,
                                           TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
                 End If
             End If
@@ -290,10 +290,10 @@ Public Class NavRail
         Dim horizon = centre.Y + r * 0.35F
         ' The sun's radius is 0.62r. It sits on a horizon 0.35r below the centre, so with r = 14
         ' that is a radius of 8.68 drawn 4.9 below centre.
-        Dim a = r * 0.62F
+        Dim sunRadius = r * 0.62F
         Using pen = New Pen(colour, w) With {.StartCap = Drawing2D.LineCap.Round, .EndCap = Drawing2D.LineCap.Round}
             Using b = New SolidBrush(Color.FromArgb(235, 255, 176, 64))
-                Dim box = New RectangleF(centre.X - a, horizon - a, a * 2, a * 2)
+                Dim box = New RectangleF(centre.X - sunRadius, horizon - sunRadius, sunRadius * 2, sunRadius * 2)
                 ' GDI+ angles run clockwise with y pointing down, so the sweep from 180 to 360
                 ' degrees is the upper half.
                 g.FillPie(b, box.X, box.Y, box.Width, box.Height, 180, 180)
@@ -302,8 +302,8 @@ Public Class NavRail
                 For Each deg In {180.0, 225.0, 270.0, 315.0, 360.0}
                     Dim rad = deg * Math.PI / 180
                     ' Each spoke starts 0.2r outside the arc and ends 0.48r outside it.
-                    Dim r1 = a + r * 0.2F
-                    Dim r2 = a + r * 0.48F
+                    Dim r1 = sunRadius + r * 0.2F
+                    Dim r2 = sunRadius + r * 0.48F
                     g.DrawLine(pen, CSng(centre.X + Math.Cos(rad) * r1),
                                     CSng(horizon + Math.Sin(rad) * r1),
                                     CSng(centre.X + Math.Cos(rad) * r2),

@@ -67,17 +67,17 @@ Public Class ScheduleScreen
         timesTable.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 34))
         timesTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
         timesTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
-        Dim badges As New List(Of Label)
-        badges.Add(AddTimeRow(timesTable, 0, _wake, "times.wake", "times.wakeHint", "times.wakeTip", Color.FromArgb(245, 196, 40), Glyphs.Brightness))
-        badges.Add(AddTimeRow(timesTable, 1, _evening, "times.evening", "times.eveningHint", "times.eveningTip", Color.FromArgb(240, 140, 40), Glyphs.Brightness))
-        badges.Add(AddTimeRow(timesTable, 2, _bedtime, "times.bedtime", "times.bedtimeHint", "times.bedtimeTip", Color.FromArgb(52, 70, 140), Glyphs.Moon))
+        Dim hintLabels As New List(Of Label)
+        hintLabels.Add(AddTimeRow(timesTable, 0, _wake, "times.wake", "times.wakeHint", "times.wakeTip", Color.FromArgb(245, 196, 40), Glyphs.Brightness))
+        hintLabels.Add(AddTimeRow(timesTable, 1, _evening, "times.evening", "times.eveningHint", "times.eveningTip", Color.FromArgb(240, 140, 40), Glyphs.Brightness))
+        hintLabels.Add(AddTimeRow(timesTable, 2, _bedtime, "times.bedtime", "times.bedtimeHint", "times.bedtimeTip", Color.FromArgb(52, 70, 140), Glyphs.Moon))
         _morning.Width = 160
         ' Item order must match MorningChoices, because the combo's SelectedIndex is used directly
         ' as an index into that array here and in SyncTimes.
         Loc.BindItems(_morning, DaylightSchedule.MorningChoices.Select(Function(m) "morning." & m.ToString()).ToArray())
-        badges.Add(AddTimeRow(timesTable, 3, _morning, "times.morning", "times.morningHint",
+        hintLabels.Add(AddTimeRow(timesTable, 3, _morning, "times.morning", "times.morningHint",
             "times.morningTip", Color.FromArgb(150, 190, 240), Glyphs.Brightness))
-        Fit.TableColumn(timesTable, 1, badges.ToArray())
+        Fit.TableColumn(timesTable, 1, hintLabels.ToArray())
         _rulesNote.Dock = DockStyle.Top : _rulesNote.Margin = New Padding(0)
         _rulesNote.Padding = New Padding(0, 6, 0, 0)
         Loc.Bind(_rulesNote, "times.rules")

@@ -21,15 +21,15 @@ Public Class SettingsScreen : Inherits ScreenBase
 
         Dim appearance As New Card With {.Dock = DockStyle.Fill}
         appearance.SetTitle("settings.appearance")
-        Dim a = Ui.Column()
-        a.Dock = DockStyle.Fill : a.FlowDirection = FlowDirection.LeftToRight
+        Dim appearanceRow = Ui.Column()
+        appearanceRow.Dock = DockStyle.Fill : appearanceRow.FlowDirection = FlowDirection.LeftToRight
         ' The option order must match ThemeMode, because the selected index is cast straight to
         ' ThemeMode and CInt(ThemeManager.Mode) is used to select it again.
         _theme.SetOptions({"theme.light", "theme.dark", "theme.blue"})
 
         _theme.Margin = New Padding(0)
 
-        a.Controls.Add(Ui.Stack("settings.theme", _theme))
+        appearanceRow.Controls.Add(Ui.Stack("settings.theme", _theme))
         _language.Width = 220
         ' Items are added in enum order, so a list index maps back to AppLanguage only while the
         ' enum values run 0, 1, 2… without gaps.
@@ -38,21 +38,21 @@ Public Class SettingsScreen : Inherits ScreenBase
         Next
         Dim langCol = Ui.Stack("settings.language", _language)
         langCol.Margin = New Padding(32, 0, 0, 0)
-        a.Controls.Add(langCol)
-        appearance.Controls.Add(a)
+        appearanceRow.Controls.Add(langCol)
+        appearance.Controls.Add(appearanceRow)
         grid.Controls.Add(appearance, 0, 0)
 
         Dim behaviour As New Card With {.Dock = DockStyle.Fill} : behaviour.AutoScroll = True
         behaviour.SetTitle("settings.behaviour")
-        Dim b = Ui.Column()
-        b.Location = New Point(16, 40)
-        AddToggle(b, _startWithWindows, "settings.startWithWindows", "settings.startWithWindowsHint")
-        AddToggle(b, _startMinimised, "settings.startMinimised", "settings.startMinimisedHint")
-        AddToggle(b, _closeToTray, "settings.closeToTray", "settings.closeToTrayHint")
-        AddToggle(b, _hotkeys, "settings.hotkeys", "settings.hotkeysHint")
-        AddToggle(b, _updates, "update.checkAutomatically", "settings.updatesHint")
-        behaviour.Controls.Add(b)
-        Fit.Column(behaviour, b)
+        Dim behaviourColumn = Ui.Column()
+        behaviourColumn.Location = New Point(16, 40)
+        AddToggle(behaviourColumn, _startWithWindows, "settings.startWithWindows", "settings.startWithWindowsHint")
+        AddToggle(behaviourColumn, _startMinimised, "settings.startMinimised", "settings.startMinimisedHint")
+        AddToggle(behaviourColumn, _closeToTray, "settings.closeToTray", "settings.closeToTrayHint")
+        AddToggle(behaviourColumn, _hotkeys, "settings.hotkeys", "settings.hotkeysHint")
+        AddToggle(behaviourColumn, _updates, "update.checkAutomatically", "settings.updatesHint")
+        behaviour.Controls.Add(behaviourColumn)
+        Fit.Column(behaviour, behaviourColumn)
         grid.Controls.Add(behaviour, 0, 1)
         Content.Controls.Add(grid)
 

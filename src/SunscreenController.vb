@@ -14,7 +14,7 @@ Public NotInheritable Class SunscreenController
     Private _pausedUntil As Date = Date.MinValue
     Private _preview As PreviewKind = PreviewKind.None
     Private _previewMinute As Double
-    Private _adjusting As Integer = -1
+    Private _adjustingScreen As Integer = -1
 
     ''' <summary>Raised whenever the state changes, to redraw the UI.</summary>
     Public Event Changed As EventHandler
@@ -72,7 +72,7 @@ Public NotInheritable Class SunscreenController
 
     Public ReadOnly Property IsAdjusting As Boolean
         Get
-            Return _adjusting >= 0
+            Return _adjustingScreen >= 0
         End Get
     End Property
 
@@ -245,7 +245,7 @@ Public NotInheritable Class SunscreenController
         Apply(False)                         ' make sure the window exists
         ' The index is checked only after Apply, because the window list can grow or shrink there.
         If screenIndex < 0 OrElse screenIndex >= _windows.Count Then Return
-        _adjusting = screenIndex
+        _adjustingScreen = screenIndex
         Dim screens As List(Of Rectangle) = ScreenLayout.ScreensPrimaryFirst()
         Dim t As ScreenTint = S.ScreenAt(screenIndex)
         Dim shown As Tint = TintShown(screenIndex)
@@ -261,7 +261,7 @@ Public NotInheritable Class SunscreenController
         Dim w As TintWindow = CType(sender, TintWindow)
         ' Cleared before Apply, otherwise Apply would still skip this window and not show the
         ' stored result.
-        _adjusting = -1
+        _adjustingScreen = -1
         If keep Then
             Dim screens As List(Of Rectangle) = ScreenLayout.ScreensPrimaryFirst()
             Dim area As Rectangle = w.Bounds
@@ -285,10 +285,9 @@ Public NotInheritable Class SunscreenController
 
     Private Sub CheckScreens()
         ' if a monitor got connected or removed, a covered area that is stored is reset to the whole screen
-        Dim screens As List(Of ScreenTint) = S.Screens
         ' A reset happens only when some screen has a stored area and the arrangement differs from
         ' the one saved with it.
-        If Not screens.All(Function(t) t.Bounds.IsEmpty) AndAlso S.ScreenSignature <> ScreenLayout.Signature() Then
+        If Not S.Screens.All(Function(t) t.Bounds.IsEmpty) AndAlso S.ScreenSignature <> ScreenLayout.Signature() Then
             Log.Info("Monitor arrangement changed - the sunscreen covers whole screens")
             For Each t In S.Screens
                 t.Bounds = Rectangle.Empty

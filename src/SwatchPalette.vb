@@ -169,11 +169,11 @@ Public Class SwatchPalette
         g.Clear(Draw.ParentBack(Me))
         g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         Dim r = Rects()
-        Dim customSelected = False
+        Dim swatchSelected = False
         For i = 0 To _colours.Length - 1
             ' Set when any swatch matches, which means the selection is not a custom colour.
             Dim rc = r(i), c = _colours(i), matched = SameColour(c, _selected)
-            customSelected = customSelected OrElse matched
+            swatchSelected = swatchSelected OrElse matched
             Using b As New SolidBrush(c), edge As New Pen(Draw.Mix(c, Color.Black, 0.25))
                 g.FillEllipse(b, rc) : g.DrawEllipse(edge, rc)
             End Using
@@ -192,17 +192,17 @@ Public Class SwatchPalette
         Next
         ' The "+" cell shows the selection only when it matches no swatch. In that case it is
         ' filled with the colour and gets a solid primary ring.
-        Dim rn = r(_colours.Length), hasSelected = Not customSelected AndAlso Not _selected.IsEmpty
-        If hasSelected Then
+        Dim rn = r(_colours.Length), customSelected = Not swatchSelected AndAlso Not _selected.IsEmpty
+        If customSelected Then
             Using b As New SolidBrush(_selected) : g.FillEllipse(b, rn) : End Using
         End If
-        Using np As New Pen(If(hasSelected OrElse Focused, t.Primary, If(_hover = _colours.Length, t.Ink, t.Muted)),
-                            If(hasSelected, 2.4F, 1.2F)) With {.DashStyle = If(hasSelected, Drawing2D.DashStyle.Solid, Drawing2D.DashStyle.Dash)}
+        Using np As New Pen(If(customSelected OrElse Focused, t.Primary, If(_hover = _colours.Length, t.Ink, t.Muted)),
+                            If(customSelected, 2.4F, 1.2F)) With {.DashStyle = If(customSelected, Drawing2D.DashStyle.Solid, Drawing2D.DashStyle.Dash)}
             g.DrawEllipse(np, rn)
         End Using
         If Fonts.Icon IsNot Nothing Then _
-            TextRenderer.DrawText(g, If(hasSelected, Glyphs.Edit, Glyphs.Add), Fonts.Icon, rn,
-                                  If(hasSelected, ColourMath.TextOn(_selected), t.Muted),
+            TextRenderer.DrawText(g, If(customSelected, Glyphs.Edit, Glyphs.Add), Fonts.Icon, rn,
+                                  If(customSelected, ColourMath.TextOn(_selected), t.Muted),
                                   TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPadding)
     End Sub
 
@@ -234,20 +234,20 @@ Public Class LiveColourDialog
     End Sub
 
     Protected Overrides Function HookProc(hWnd As IntPtr, msg As Integer, wparam As IntPtr, lparam As IntPtr) As IntPtr
-        If msg = 307 Then ' WM_CTLCOLORSTATIC
+        If msg = 307 Then ' WM_CTLCOLOREDIT
             ' The hook may receive a child control's handle; the RGB edit fields are looked up on
             ' the root dialog.
             Dim dlg = NativeMethods.GetAncestor(hWnd, 2) ' GA_ROOT
             If dlg = IntPtr.Zero Then dlg = hWnd
-            Dim r As Integer, g As Integer, b As Integer
+            Dim redOk As Integer, greenOk As Integer, blueOk As Integer
             ' The out value is the success flag, not the number; the number is the return value.
-            Dim rv = NativeMethods.GetDlgItemInt(dlg, 706, r, False) ' red field
-            Dim gv = NativeMethods.GetDlgItemInt(dlg, 707, g, False) ' green field
-            Dim bv = NativeMethods.GetDlgItemInt(dlg, 708, b, False) ' blue field
+            Dim red = NativeMethods.GetDlgItemInt(dlg, 706, redOk, False) ' red field
+            Dim green = NativeMethods.GetDlgItemInt(dlg, 707, greenOk, False) ' green field
+            Dim blue = NativeMethods.GetDlgItemInt(dlg, 708, blueOk, False) ' blue field
             ' Only react when all three RGB fields hold valid numbers.
-            If r <> 0 AndAlso g <> 0 AndAlso b <> 0 AndAlso rv <= 255 AndAlso gv <= 255 AndAlso bv <= 255 Then
-                Dim c = Color.FromArgb(CInt(rv), CInt(gv), CInt(bv))
-                ' WM_CTLCOLORSTATIC arrives on every static repaint, so only an actual change is
+            If redOk <> 0 AndAlso greenOk <> 0 AndAlso blueOk <> 0 AndAlso red <= 255 AndAlso green <= 255 AndAlso blue <= 255 Then
+                Dim c = Color.FromArgb(CInt(red), CInt(green), CInt(blue))
+                ' WM_CTLCOLOREDIT arrives on every edit field repaint, so only an actual change is
                 ' reported.
                 If c <> _last Then _last = c : RaiseEvent ColourPreview(Me, c)
             End If

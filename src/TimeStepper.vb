@@ -1,11 +1,11 @@
 Imports System.Drawing.Drawing2D
 
 ''' <summary>
-''' Up/down spinner for a clock time, reworked to the settings-card style: a
+''' Up/down spinner for a clock time in the settings-card style: a
 ''' filled rounded field with a separated −/+ column on each side, larger
 ''' fonts. Click a button to step once, or hold it to repeat, faster after the
 ''' first pause; the mouse wheel and arrow keys step too.
-''' As before, the stored value is in minutes after midnight by the clock:
+''' The stored value is in minutes after midnight by the clock:
 ''' midnight = 0, up to 23:59. Typing digits with focus fills the field from
 ''' the right – press Enter or Tab and it settles, so typing "20" and
 ''' tabbing on reads it as 20:00.
@@ -256,15 +256,15 @@ Public Class TimeStepper
         Using path = Draw.RoundedRect(card, radius)
             Using fill As New SolidBrush(p.InputBack), border As New Pen(If(Focused, p.Primary, p.Border), If(Focused, 1.6F, 1.0F))
                 g.FillPath(fill, path)
-                For Each half In {0, 2}
+                For Each side In {0, 2}
                     Dim area As Rectangle
-                    If half = 0 Then
+                    If side = 0 Then
                         area = New Rectangle(1, 1, ButtonWidth, Height - 2)
                     Else
                         area = New Rectangle(Width - ButtonWidth - 1, 1, ButtonWidth, Height - 2)
                     End If
-                    If _hover = half OrElse _pressed = half Then
-                        Dim wash = If(_pressed = half, p.PrimarySoft, p.SurfaceAlt)
+                    If _hover = side OrElse _pressed = side Then
+                        Dim wash = If(_pressed = side, p.PrimarySoft, p.SurfaceAlt)
                         Dim previous = g.Clip
                         ' The wash is clipped to the rounded path so it does not square off the
                         ' corners; the previous clip is restored afterwards.
@@ -275,7 +275,7 @@ Public Class TimeStepper
                         g.Clip = previous
                     End If
                     Using f As New Font("Segoe UI Semibold", 13)
-                        TextRenderer.DrawText(g, If(half = 0, "−", "+"), f, area,
+                        TextRenderer.DrawText(g, If(side = 0, "−", "+"), f, area,
                             p.Primary, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
                     End Using
                 Next

@@ -24,7 +24,7 @@ Friend Class TintWindow
     Private ReadOnly _panel As New Card()
     Private ReadOnly _instructions As New Label()
     Private ReadOnly _done As ModernButton = ModernButton.Create("adjust.done", ButtonKind.Primary, Glyphs.Accept)
-    Private ReadOnly _fill As ModernButton = ModernButton.Create("adjust.wholeScreen", ButtonKind.Secondary, Glyphs.Restore)
+    Private ReadOnly _wholeScreen As ModernButton = ModernButton.Create("adjust.wholeScreen", ButtonKind.Secondary, Glyphs.Restore)
     Private ReadOnly _cancel As ModernButton = ModernButton.Create("common.cancel", ButtonKind.Secondary, "")
 
     Public Sub New(screenIndex As Integer)
@@ -58,18 +58,18 @@ Friend Class TintWindow
         .BackColor = Color.Transparent,
         .WrapContents = False}
         _done.Margin = New Padding(8, 0, 0, 0)
-        _fill.Margin = New Padding(8, 0, 0, 0)
+        _wholeScreen.Margin = New Padding(8, 0, 0, 0)
         _cancel.Margin = New Padding(8, 0, 0, 0)
         ' Right-to-left flow places Done at the right, then Cancel, then Whole screen at the left.
         buttons.Controls.Add(_done)
         buttons.Controls.Add(_cancel)
-        buttons.Controls.Add(_fill)
+        buttons.Controls.Add(_wholeScreen)
         _panel.Controls.Add(_instructions)
         _panel.Controls.Add(buttons)
         Controls.Add(_panel)
         AddHandler _done.Click, AddressOf FinishAdjust_Done
         AddHandler _cancel.Click, AddressOf FinishAdjust_Cancel
-        AddHandler _fill.Click, AddressOf SpanScreen
+        AddHandler _wholeScreen.Click, AddressOf SpanScreen
         AddHandler _topTimer.Tick, AddressOf KeepOnTop
     End Sub
 
@@ -107,16 +107,16 @@ Friend Class TintWindow
         ' Before the handle exists, CreateParams already supplies the styles.
         If Not IsHandleCreated Then Return
         ' GWL_EXSTYLE
-        Dim ex = NativeMethods.GetWindowLong(Handle, -20)
+        Dim exStyle = NativeMethods.GetWindowLong(Handle, -20)
         ' The layered and tool-window bits always stay set; only
         ' WS_EX_TRANSPARENT and WS_EX_NOACTIVATE are toggled for adjust mode.
-        ex = ex Or &H80000 Or &H80
+        exStyle = exStyle Or &H80000 Or &H80
         If _adjusting Then
-            ex = ex And Not (&H20 Or &H8000000)
+            exStyle = exStyle And Not (&H20 Or &H8000000)
         Else
-            ex = ex Or &H20 Or &H8000000
+            exStyle = exStyle Or &H20 Or &H8000000
         End If
-        NativeMethods.SetWindowLong(Handle, -20, ex)
+        NativeMethods.SetWindowLong(Handle, -20, exStyle)
         ' Adjust mode raises opacity to at least 60% so the rectangle can be seen while it is
         ' dragged. Alpha is clamped to 0–255: 10% gives CByte(25.5) = 26, and 60% gives 153.
         Dim pct = If(_adjusting, Math.Max(_opacityPercent, 60), _opacityPercent)
@@ -199,9 +199,9 @@ Friend Class TintWindow
         _adjusting = True
         ' Changing FormBorderStyle keeps the client size and so changes the outer bounds.
         ' Reassigning Bounds keeps the outer rectangle where it was.
-        Dim keep = Bounds
+        Dim outerBounds = Bounds
         FormBorderStyle = FormBorderStyle.Sizable
-        Bounds = keep
+        Bounds = outerBounds
         _panel.Visible = True
         Dpi.ScaleOnce(_panel)
         ThemeManager.Apply(_panel)

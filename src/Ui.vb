@@ -52,7 +52,7 @@ Public NotInheritable Class Ui
     Public Shared Function Stack(labelKey As String, field As Control, Optional width As Integer = 0) As Control
         ' A top-down flow, not a table: Mono's table reports the width on offer as its preferred
         ' width, which pushed the next stack in a row out of view.
-        Dim t = New FlowLayoutPanel() With {
+        Dim panel = New FlowLayoutPanel() With {
             .FlowDirection = FlowDirection.TopDown,
             .WrapContents = False,
             .AutoSize = True,
@@ -61,9 +61,9 @@ Public NotInheritable Class Ui
             .BackColor = Color.Transparent
         }
         If width > 0 Then field.Width = width
-        t.Controls.Add(Label(labelKey, True))
-        t.Controls.Add(field)
-        Return t
+        panel.Controls.Add(Label(labelKey, True))
+        panel.Controls.Add(field)
+        Return panel
     End Function
 
     ''' <summary>
